@@ -372,7 +372,7 @@ Public Class AppointmentMigrator
         GetAppointmentProperties.Subject = Appointment.Subject
 
         If Not Appointment Is Nothing Then
-            GetAppointmentProperties.Body = New BodyType()
+            GetAppointmentProperties.Body = New CylaTia.Protocols.EWS.BodyType()
             GetAppointmentProperties.Body.BodyType1 = Appointment.Body.BodyType
             GetAppointmentProperties.Body.Value = Appointment.Body.Text
         End If

@@ -293,7 +293,7 @@ Public Class ContactMigrator
                         ' The buffer is sized from the stream length. The cast to Integer limits a
                         ' photo to Integer.MaxValue bytes.
                         Dim bytBody As Byte() = New Byte(CType(oMemoryStream.Length, Integer) - 1) {}
-                        oMemoryStream.Seek(0, IO.SeekOrigin.Begin)
+                        oMemoryStream.Seek(0, System.IO.SeekOrigin.Begin)
                         Dim iBytesRead As Long = oMemoryStream.Read(bytBody, 0, CType(oMemoryStream.Length, Integer))
                         oContactProperties.Photo = bytBody
                         Exit For

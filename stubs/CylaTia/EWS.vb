@@ -1,0 +1,529 @@
+' Stand-in for the host's EWS schema classes and calendar/contact helpers.
+
+Imports PriraTo
+Imports PriraTo.DAVLIB
+
+Namespace CylaTia.Protocols.EWS
+
+    ' ---- Schema enums ----
+
+    ' Same numbering as Microsoft.Exchange.WebServices.Data.Sensitivity.
+    Public Enum SensitivityChoicesType
+        Normal = 0
+        Personal = 1
+        [Private] = 2
+        Confidential = 3
+    End Enum
+
+    ' Same numbering as Microsoft.Exchange.WebServices.Data.BodyType.
+    Public Enum BodyTypeType
+        HTML = 0
+        Text = 1
+    End Enum
+
+    ' Same numbering as Microsoft.Exchange.WebServices.Data.AppointmentType.
+    Public Enum CalendarItemTypeType
+        APPOINTMENT = 0
+        OCCURRENCE = 1
+        EXCEPTION = 2
+        RECURRINGMASTER = 3
+    End Enum
+
+    ' Same numbering as Microsoft.Exchange.WebServices.Data.MailboxType.
+    Public Enum MailboxTypeType
+        Unknown = 0
+        OneOff = 1
+        Mailbox = 2
+        PublicFolder = 3
+        PublicGroup = 4
+        ContactGroup = 5
+        Contact = 6
+    End Enum
+
+    ' Same numbering as Microsoft.Exchange.WebServices.Data.MeetingResponseType.
+    Public Enum ResponseTypeType
+        Unknown = 0
+        Organizer = 1
+        Tentative = 2
+        Accept = 3
+        Decline = 4
+        NoResponseReceived = 5
+    End Enum
+
+    ' Same numbering as Microsoft.Exchange.WebServices.Data.LegacyFreeBusyStatus.
+    Public Enum LegacyFreeBusyType
+        Free = 0
+        Tentative = 1
+        Busy = 2
+        OOF = 3
+        WorkingElsewhere = 4
+        NoData = 5
+    End Enum
+
+    ' Same numbering as Microsoft.Exchange.WebServices.Data.DayOfTheWeek.
+    Public Enum DayOfWeekType
+        Sunday = 0
+        Monday = 1
+        Tuesday = 2
+        Wednesday = 3
+        Thursday = 4
+        Friday = 5
+        Saturday = 6
+        Day = 7
+        Weekday = 8
+        WeekendDay = 9
+    End Enum
+
+    ' Same numbering as Microsoft.Exchange.WebServices.Data.DayOfTheWeekIndex.
+    Public Enum DayOfWeekIndexType
+        First = 0
+        Second = 1
+        Third = 2
+        Fourth = 3
+        Last = 4
+    End Enum
+
+    Public Enum MonthNamesType
+        January = 0
+        February = 1
+        March = 2
+        April = 3
+        May = 4
+        June = 5
+        July = 6
+        August = 7
+        September = 8
+        October = 9
+        November = 10
+        December = 11
+    End Enum
+
+    Public Enum TransitionTargetKindType
+        Period = 0
+        Group = 1
+    End Enum
+
+    Public Enum EmailAddressKeyType
+        EmailAddress1 = 0
+        EmailAddress2 = 1
+        EmailAddress3 = 2
+    End Enum
+
+    Public Enum PhysicalAddressKeyType
+        Business = 0
+        Home = 1
+        Other = 2
+    End Enum
+
+    Public Enum PhoneNumberKeyType
+        BusinessPhone = 0
+        HomePhone = 1
+        MobilePhone = 2
+        BusinessFax = 3
+        Pager = 4
+    End Enum
+
+    Public Enum ImAddressKeyType
+        ImAddress1 = 0
+    End Enum
+
+    ''' <summary>Names the contact field that EWSItemContact.SetPhysicalAddress writes.</summary>
+    Public Enum DictionaryURIType
+        PhysicalAddressBusinessStreet
+        PhysicalAddressBusinessFax
+        PhysicalAddressHomeStreet
+        PhysicalAddressOtherStreet
+        PhysicalAddressFax
+    End Enum
+
+    ' ---- Schema data classes ----
+
+    Public Class CalendarItemType
+        Public Property UID As String
+        Public Property Subject As String
+        Public Property Location As String
+        Public Property Body As BodyType
+        Public Property MimeContent As MimeContentType
+        Public Property Categories As String()
+        Public Property Sensitivity As SensitivityChoicesType
+        Public Property SensitivitySpecified As Boolean
+        Public Property IsAllDayEvent As Boolean
+        Public Property TimeZone As String
+        Public Property StartTimeZone As TimeZoneDefinitionType
+        Public Property EndTimeZone As TimeZoneDefinitionType
+        Public Property MeetingTimeZone As TimeZoneType
+        Public Property Start As Date
+        Public Property StartSpecified As Boolean
+        Public Property [End] As Date
+        Public Property EndSpecified As Boolean
+        Public Property CalendarItemType1 As CalendarItemTypeType
+        Public Property IsRecurring As Boolean
+        Public Property Recurrence As RecurrenceType
+        Public Property LastOccurrence As OccurrenceInfoType
+        Public Property ModifiedOccurrences As OccurrenceInfoType()
+        Public Property DeletedOccurrences As DeletedOccurrenceInfoType()
+        Public Property Organizer As SingleRecipientType
+        Public Property RequiredAttendees As AttendeeType()
+        Public Property OptionalAttendees As AttendeeType()
+        Public Property LegacyFreeBusyStatus As LegacyFreeBusyType
+        Public Property LegacyFreeBusyStatusSpecified As Boolean
+        Public Property LastModifiedTime As Date
+        Public Property ReminderMinutesBeforeStart As Integer
+        Public Property MyResponseType As ResponseTypeType
+        Public Property MyResponseTypeSpecified As Boolean
+        Public Property AppointmentState As Integer
+        Public Property IsMeeting As Boolean
+        Public Property IsMeetingSpecified As Boolean
+        Public Property IsCancelled As Boolean
+        Public Property IsCancelledSpecified As Boolean
+        Public Property MeetingRequestWasSentSpecified As Boolean
+        Public Property HasAttachments As Boolean
+        Public Property Attachments As AttachmentType()
+    End Class
+
+    Public Class BodyType
+        Public Property BodyType1 As BodyTypeType
+        Public Property Value As String
+    End Class
+
+    Public Class MimeContentType
+        Public Property CharacterSet As String
+        Public Property Value As String
+    End Class
+
+    Public Class ItemIdType
+        Public Property Id As String
+        Public Property ChangeKey As String
+    End Class
+
+    Public Class OccurrenceInfoType
+        Public Property ItemId As ItemIdType
+        Public Property Start As Date
+        Public Property [End] As Date
+        Public Property OriginalStart As Date
+    End Class
+
+    Public Class DeletedOccurrenceInfoType
+        Public Property Start As Date
+    End Class
+
+    Public Class EmailAddressType
+        Public Property Name As String
+        Public Property EmailAddress As String
+        Public Property MailboxType As MailboxTypeType
+    End Class
+
+    Public Class SingleRecipientType
+        Public Property Item As EmailAddressType
+    End Class
+
+    Public Class AttendeeType
+        Public Property Mailbox As EmailAddressType
+        Public Property ResponseType As ResponseTypeType
+        Public Property ResponseTypeSpecified As Boolean
+    End Class
+
+    Public Class AttachmentIdType
+        Public Property Id As String
+        Public Property RootItemId As String
+        Public Property RootItemChangeKey As String
+    End Class
+
+    Public Class AttachmentType
+        Public Property AttachmentId As AttachmentIdType
+        Public Property Name As String
+        Public Property Size As Integer
+        Public Property IsInline As Boolean
+        Public Property IsInlineSpecified As Boolean
+        Public Property LastModifiedTime As Date
+        Public Property LastModifiedTimeSpecified As Boolean
+    End Class
+
+    Public Class FileAttachmentType
+        Inherits AttachmentType
+        Public Property Content As Byte()
+    End Class
+
+    ' Time zones
+
+    Public Class TimeZoneType
+        Public Property TimeZoneName As String
+    End Class
+
+    Public Class TimeZoneDefinitionType
+        Public Property Id As String
+        Public Property Name As String
+        Public Property Periods As PeriodType()
+        Public Property TransitionsGroups As ArrayOfTransitionsType()
+        Public Property Transitions As ArrayOfTransitionsType
+    End Class
+
+    Public Class PeriodType
+        Public Property Id As String
+        Public Property Name As String
+        ''' <summary>xs:duration, e.g. -PT60M.</summary>
+        Public Property Bias As String
+    End Class
+
+    Public Class ArrayOfTransitionsType
+        Public Property Id As String
+        Public Property Items As TransitionType()
+    End Class
+
+    Public Class TransitionType
+        Public Property [To] As TransitionTargetType
+    End Class
+
+    Public Class RecurringDayTransitionType
+        Inherits TransitionType
+        Public Property TimeOffset As String
+        Public Property Month As Integer
+        Public Property DayOfWeek As String
+        Public Property Occurrence As Integer
+    End Class
+
+    Public Class TransitionTargetType
+        Public Property Kind As TransitionTargetKindType
+        Public Property Value As String
+    End Class
+
+    ' Recurrence
+
+    Public Class RecurrenceType
+        ''' <summary>The pattern.</summary>
+        Public Property Item As RecurrencePatternBaseType
+        ''' <summary>The range.</summary>
+        Public Property Item1 As RecurrenceRangeBaseType
+    End Class
+
+    Public MustInherit Class RecurrencePatternBaseType
+    End Class
+
+    Public MustInherit Class IntervalRecurrencePatternBaseType
+        Inherits RecurrencePatternBaseType
+        Public Property Interval As Integer
+    End Class
+
+    Public Class DailyRecurrencePatternType
+        Inherits IntervalRecurrencePatternBaseType
+    End Class
+
+    Public Class WeeklyRecurrencePatternType
+        Inherits IntervalRecurrencePatternBaseType
+        ''' <summary>Day names separated by spaces.</summary>
+        Public Property DaysOfWeek As String
+        Public Property FirstDayOfWeek As String
+    End Class
+
+    Public Class AbsoluteMonthlyRecurrencePatternType
+        Inherits IntervalRecurrencePatternBaseType
+        Public Property DayOfMonth As Integer
+    End Class
+
+    Public Class RelativeMonthlyRecurrencePatternType
+        Inherits IntervalRecurrencePatternBaseType
+        Public Property DaysOfWeek As DayOfWeekType
+        Public Property DayOfWeekIndex As DayOfWeekIndexType
+    End Class
+
+    Public Class AbsoluteYearlyRecurrencePatternType
+        Inherits RecurrencePatternBaseType
+        Public Property DayOfMonth As Integer
+        Public Property Month As MonthNamesType
+    End Class
+
+    Public Class RelativeYearlyRecurrencePatternType
+        Inherits RecurrencePatternBaseType
+        Public Property DaysOfWeek As DayOfWeekType
+        Public Property DayOfWeekIndex As DayOfWeekIndexType
+        Public Property Month As MonthNamesType
+    End Class
+
+    Public MustInherit Class RecurrenceRangeBaseType
+        Public Property StartDate As Date
+    End Class
+
+    Public Class NoEndRecurrenceRangeType
+        Inherits RecurrenceRangeBaseType
+    End Class
+
+    Public Class EndDateRecurrenceRangeType
+        Inherits RecurrenceRangeBaseType
+        Public Property EndDate As Date
+    End Class
+
+    Public Class NumberedRecurrenceRangeType
+        Inherits RecurrenceRangeBaseType
+        Public Property NumberOfOccurrences As Integer
+    End Class
+
+    ' Contacts
+
+    Public Class ContactItemType
+        Public Property DisplayName As String
+        Public Property GivenName As String
+        Public Property MiddleName As String
+        Public Property Surname As String
+        Public Property Nickname As String
+        Public Property CompleteName As CompleteNameType
+        Public Property CompanyName As String
+        Public Property Department As String
+        Public Property AssistantName As String
+        Public Property BusinessHomePage As String
+        Public Property Notes As String
+        Public Property Birthday As Date
+        Public Property Sensitivity As SensitivityChoicesType
+        Public Property Photo As Byte()
+        Public Property EmailAddresses As EmailAddressDictionaryEntryType()
+        Public Property PhysicalAddresses As PhysicalAddressDictionaryEntryType()
+        Public Property PhoneNumbers As PhoneNumberDictionaryEntryType()
+        Public Property ImAddresses As ImAddressDictionaryEntryType()
+    End Class
+
+    Public Class CompleteNameType
+        Public Property Title As String
+    End Class
+
+    Public Class EmailAddressDictionaryEntryType
+        Public Property Key As EmailAddressKeyType
+        Public Property Value As String
+        Public Property Name As String
+        Public Property RoutingType As String
+        Public Property MailboxType As MailboxTypeType
+        Public Property MailboxTypeSpecified As Boolean
+    End Class
+
+    Public Class PhysicalAddressDictionaryEntryType
+        Public Property Key As PhysicalAddressKeyType
+        Public Property Street As String
+        Public Property City As String
+        Public Property State As String
+        Public Property CountryOrRegion As String
+        Public Property PostalCode As String
+    End Class
+
+    Public Class PhoneNumberDictionaryEntryType
+        Public Property Key As PhoneNumberKeyType
+        Public Property Value As String
+    End Class
+
+    Public Class ImAddressDictionaryEntryType
+        Public Property Key As ImAddressKeyType
+        Public Property Value As String
+    End Class
+
+    ' ---- Helpers (behaviour comes with the contact and appointment issues) ----
+
+    Public NotInheritable Class EWSUtility
+        Public Shared Function IsValidEmailAddress(ByVal address As String) As Boolean
+            Throw New NotImplementedException()
+        End Function
+
+        Public Shared Function GetEMailAddress(ByVal address As String, ByVal name As String, ByVal mailboxType As MailboxTypeType?, ByVal flag As Boolean) As EmailAddressType
+            Throw New NotImplementedException()
+        End Function
+
+        Public Shared Function GetCurrentChangeKey() As String
+            Throw New NotImplementedException()
+        End Function
+    End Class
+
+    Public NotInheritable Class EWSItemContact
+        Public Shared Function GetEmailDisplayName(ByVal name As String, ByVal address As String) As String
+            Throw New NotImplementedException()
+        End Function
+
+        Public Shared Function PhysicalAddressIsPopulated(ByVal address As PhysicalAddressDictionaryEntryType) As Boolean
+            Throw New NotImplementedException()
+        End Function
+
+        Public Shared Sub AddPhoneNumber(ByVal list As List(Of PhoneNumberDictionaryEntryType), ByVal key As PhoneNumberKeyType, ByVal number As String)
+            Throw New NotImplementedException()
+        End Sub
+
+        Public Shared Sub SetEmailAddresses(ByVal storeItem As StoreItem, ByVal id As String, ByVal entries As EmailAddressDictionaryEntryType(), ByVal flag As Boolean)
+            Throw New NotImplementedException()
+        End Sub
+
+        Public Shared Sub SetPhoneNumbers(ByVal storeItem As StoreItem, ByVal id As String, ByVal entries As PhoneNumberDictionaryEntryType(), ByVal flag As Boolean)
+            Throw New NotImplementedException()
+        End Sub
+
+        Public Shared Sub SetPhysicalAddress(ByVal storeItem As StoreItem, ByVal id As String, ByVal entries As PhysicalAddressDictionaryEntryType(), ByVal field As DictionaryURIType, ByVal flag As Boolean)
+            Throw New NotImplementedException()
+        End Sub
+
+        Public Shared Sub SetIMAddresses(ByVal storeItem As StoreItem, ByVal id As String, ByVal entries As ImAddressDictionaryEntryType(), ByVal flag As Boolean)
+            Throw New NotImplementedException()
+        End Sub
+    End Class
+
+    Public Class EWSItemBase
+
+        Public Class CalendarItemTimeZoneInfo
+            Public Sub New(ByVal item As CalendarItemType, ByVal flag As Boolean)
+                Throw New NotImplementedException()
+            End Sub
+
+            Public ReadOnly Property StartTime As ZoneTime
+
+            Public Class ZoneTime
+                Public Property TimeZoneId As String
+                ''' <summary>Minutes to add to UTC for zone-local time.</summary>
+                Public Property Bias As Integer
+            End Class
+
+            Public Shared Function GetTimeZoneBias(ByVal zone As TimeZoneDefinitionType, ByVal [date] As Date, ByVal timeZoneId As String, ByRef bias As Integer) As Boolean
+                Throw New NotImplementedException()
+            End Function
+        End Class
+
+        Public Shared Sub SetCylaTiaBodyProperty(ByVal storeItem As StoreItem, ByVal id As String, ByVal body As BodyType, ByVal flag As Boolean)
+            Throw New NotImplementedException()
+        End Sub
+
+        Public Shared Sub SetCylaTiaRecurrenceProperties(ByVal pattern As RecurrencePatternBaseType, ByVal range As RecurrenceRangeBaseType, ByVal storeItem As StoreItem, ByVal id As String, ByVal tzInfo As CalendarItemTimeZoneInfo)
+            Throw New NotImplementedException()
+        End Sub
+    End Class
+
+    Public Class EWSItemCalendar
+
+        Public Class TimeZones
+            Public Shared Function GetTimeZone(ByVal id As String) As InteropTimeZoneInfo
+                Throw New NotImplementedException()
+            End Function
+        End Class
+
+        Public Shared Function FormatBiasFromOffset(ByVal offset As TimeSpan) As String
+            Throw New NotImplementedException()
+        End Function
+
+        Public Shared Sub AddRecurrentDayTransition(ByVal transitions As List(Of TransitionType), ByVal kind As TransitionTargetKindType, ByVal target As String, ByVal changeDate As Date, ByVal occurrence As Integer)
+            Throw New NotImplementedException()
+        End Sub
+
+        Public Shared Function GetOccurrenceFromChangeDay(ByVal changeDay As Integer) As Integer
+            Throw New NotImplementedException()
+        End Function
+
+        Public Shared Function GetTimeZoneAttribute(ByVal item As CalendarItemType) As String
+            Throw New NotImplementedException()
+        End Function
+
+        Public Shared Function GenerateVCALENDAR(ByVal cal As VCalendar, ByVal item As CalendarItemType, ByVal uid As String) As Boolean
+            Throw New NotImplementedException()
+        End Function
+
+        Public Shared Sub SetVEventProperties(ByVal section As VDataSection, ByVal item As CalendarItemType, ByVal uid As String, ByVal tzid As String)
+            Throw New NotImplementedException()
+        End Sub
+    End Class
+
+    Public NotInheritable Class AppoiontmentBiasInfo
+        Public Shared Function ToLocalTime(ByVal [date] As Date, ByVal bias As Integer) As Date
+            Throw New NotImplementedException()
+        End Function
+    End Class
+
+End Namespace

@@ -1,0 +1,120 @@
+' Stand-in for the Exchange server behind the EWS Managed API: the server document that
+' ExchangeService.Url names, read with XmlSerializer. It holds the accounts, each with its
+' mailbox's folder tree and items. stubs/exchange.xml shows the shape.
+Imports System.IO
+Imports System.Net
+Imports System.Security.Cryptography
+Imports System.Text
+Imports System.Xml.Serialization
+
+Namespace Microsoft.Exchange.WebServices.Data
+
+    <XmlRoot("ExchangeServer")>
+    Public Class ServerDocument
+        <XmlElement("Account")>
+        Public Property Accounts As New List(Of AccountData)
+
+        ''' <summary>Reads the document; over HTTP the credentials go along.</summary>
+        Friend Shared Function Read(ByVal Url As Uri, ByVal Credentials As WebCredentials) As ServerDocument
+            Dim request As WebRequest = WebRequest.Create(Url)
+            If Credentials IsNot Nothing Then request.Credentials = New NetworkCredential(Credentials.Username, Credentials.Password)
+            Try
+                Using response As WebResponse = request.GetResponse(), stream As Stream = response.GetResponseStream()
+                    Return CType(New XmlSerializer(GetType(ServerDocument)).Deserialize(stream), ServerDocument)
+                End Using
+            Catch ex As WebException
+                Throw New ServiceRequestException("The request failed. " & ex.Message, ex)
+            End Try
+        End Function
+
+        Friend Shared Function Hash(ByVal Text As String) As String
+            Using sha As SHA1 = SHA1.Create()
+                Return Convert.ToBase64String(sha.ComputeHash(Encoding.UTF8.GetBytes(Text)))
+            End Using
+        End Function
+
+        Friend Shared Function Serialise(ByVal Value As Object) As String
+            Using writer As New StringWriter()
+                Dim serializer As New XmlSerializer(Value.GetType())
+                serializer.Serialize(writer, Value)
+                Return writer.ToString()
+            End Using
+        End Function
+    End Class
+
+    Public Class AccountData
+        <XmlAttribute()> Public Property Username As String
+        <XmlAttribute()> Public Property Password As String
+        <XmlAttribute()> Public Property SmtpAddress As String
+        ''' <summary>A service account may open other mailboxes through ImpersonatedUserId.</summary>
+        <XmlAttribute()> Public Property CanImpersonate As Boolean
+        <XmlElement("Folder")>
+        Public Property Folders As New List(Of FolderData)
+
+        Friend ReadOnly Property RootId As String
+            Get
+                Return "root:" & SmtpAddress
+            End Get
+        End Property
+
+        ''' <summary>Every folder, parents before children, with its parent's id.</summary>
+        Friend Function AllFolders() As List(Of KeyValuePair(Of FolderData, String))
+            Dim result As New List(Of KeyValuePair(Of FolderData, String))
+            AddFolders(result, Folders, RootId)
+            Return result
+        End Function
+
+        Private Shared Sub AddFolders(ByVal Result As List(Of KeyValuePair(Of FolderData, String)), ByVal Folders As List(Of FolderData), ByVal ParentId As String)
+            For Each folder As FolderData In Folders
+                Result.Add(New KeyValuePair(Of FolderData, String)(folder, ParentId))
+                AddFolders(Result, folder.Folders, folder.Id)
+            Next
+        End Sub
+
+        Friend Function FindItem(ByVal Id As String) As ItemData
+            For Each entry As KeyValuePair(Of FolderData, String) In AllFolders()
+                For Each item As ItemData In entry.Key.Items
+                    If item.Id = Id Then Return item
+                Next
+            Next
+            Return Nothing
+        End Function
+    End Class
+
+    Public Class FolderData
+        <XmlAttribute()> Public Property Id As String
+        <XmlAttribute()> Public Property DisplayName As String
+        <XmlAttribute()> Public Property FolderClass As String
+        <XmlElement("Folder")>
+        Public Property Folders As New List(Of FolderData)
+        <XmlElement("Message", GetType(MessageData))>
+        Public Property Items As New List(Of ItemData)
+
+        Friend Function ChangeKey(ByVal ParentId As String) As String
+            Return ServerDocument.Hash(DisplayName & vbLf & FolderClass & vbLf & ParentId)
+        End Function
+    End Class
+
+    Public MustInherit Class ItemData
+        <XmlAttribute()> Public Property Id As String
+        <XmlAttribute()> Public Property ItemClass As String
+
+        Friend Function ChangeKey() As String
+            Return ServerDocument.Hash(ServerDocument.Serialise(Me))
+        End Function
+
+        Friend MustOverride Function CreateItem() As Item
+    End Class
+
+    Public Class MessageData
+        Inherits ItemData
+        <XmlAttribute()> Public Property IsRead As Boolean
+        ''' <summary>The message's MIME text; its lines end in CRLF once read.</summary>
+        Public Property Mime As String
+
+        Friend Overrides Function CreateItem() As Item
+            Return New EmailMessage()
+        End Function
+    End Class
+
+End Namespace
