@@ -23,7 +23,7 @@ Public Class Harness
         Directory.CreateDirectory(DataDirectory)
         CylaTiaConfiguration.DataDirectory = DataDirectory
         DocumentPath = Path.Combine(root, "exchange.xml")
-        Document = XDocument.Load(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "exchange.xml"))
+        Document = XDocument.Load(Path.Combine(Path.GetDirectoryName(GetType(Harness).Assembly.Location), "exchange.xml"))
         SaveDocument()
     End Sub
 

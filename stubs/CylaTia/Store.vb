@@ -45,9 +45,10 @@ Namespace CylaTia
         Public Shared Function RFC3501_EncodeMailbox(ByVal Name As String, ByVal Flag As Boolean) As String
             Dim result As New StringBuilder()
             Dim pending As New StringBuilder()
-            For Each c As Char In Name & ChrW(0)
-                If c <> ChrW(0) AndAlso (AscW(c) < &H20 OrElse AscW(c) > &H7E) Then
-                    pending.Append(c)
+            For index As Integer = 0 To Name.Length
+                Dim printable As Boolean = index < Name.Length AndAlso AscW(Name(index)) >= &H20 AndAlso AscW(Name(index)) <= &H7E
+                If index < Name.Length AndAlso Not printable Then
+                    pending.Append(Name(index))
                     Continue For
                 End If
                 If pending.Length > 0 Then
@@ -55,11 +56,7 @@ Namespace CylaTia
                     result.Append("&").Append(encoded.TrimEnd("="c).Replace("/"c, ","c)).Append("-")
                     pending.Clear()
                 End If
-                If c = "&"c Then
-                    result.Append("&-")
-                ElseIf c <> ChrW(0) Then
-                    result.Append(c)
-                End If
+                If index < Name.Length Then result.Append(If(Name(index) = "&"c, "&-", Name(index)))
             Next
             Return result.ToString()
         End Function
