@@ -46,7 +46,7 @@ Public Class Harness
     End Function
 
     ''' <summary>Runs one mailbox's worker and returns what this run wrote to the activity log.</summary>
-    Public Function Migrate(ByVal Username As String, ByVal Password As String, Optional ByVal Mailbox As String = "alice", Optional ByVal ServiceUsername As String = Nothing, Optional ByVal ServicePassword As String = Nothing) As String
+    Public Function Migrate(ByVal Username As String, ByVal Password As String, Optional ByVal Mailbox As String = "alice", Optional ByVal ServiceUsername As String = Nothing, Optional ByVal ServicePassword As String = Nothing, Optional ByVal ResultSetLimit As Integer = 50) As String
         Dim strategy As ExchangeWSMigrationStrategy = NewStrategy()
         strategy.ServiceUrl = Url
         strategy.ServiceUsername = ServiceUsername
@@ -54,7 +54,9 @@ Public Class Harness
         Dim operation As New MailboxMigrationOperation() With {.Postoffice = "main", .Mailbox = Mailbox, .Username = Username, .Password = Password, .EmailAddress = Mailbox & "@example.com"}
         Dim logFile As String = MigrationStrategyWorker.GetMigrationFlagFileName("main", Mailbox)
         Dim start As Integer = If(File.Exists(logFile), File.ReadAllText(logFile).Length, 0)
-        strategy.GetExecutionWorker(operation).Run()
+        Dim worker As ExchangeWSMigrationStrategyWorker = CType(strategy.GetExecutionWorker(operation), ExchangeWSMigrationStrategyWorker)
+        worker.FolderContentSynchronisationResultSetLimit = ResultSetLimit
+        worker.Run()
         Return File.ReadAllText(logFile).Substring(start)
     End Function
 

@@ -60,6 +60,15 @@ Public Class RuleTests
     End Sub
 
     <Fact>
+    Public Sub ItemChangesAreFetchedPageByPageUntilNoMoreAreAvailable()
+        Dim harness As New Harness()
+        Dim log As String = harness.Migrate("alice", "alice-pw", ResultSetLimit:=1)
+        Assert.Equal(2, harness.Messages("Inbox").Length)
+        ' Two pages for the Inbox's two messages, one for Projects.
+        Assert.Equal(3, Text.RegularExpressions.Regex.Matches(log, "Imported 1 items").Count)
+    End Sub
+
+    <Fact>
     Public Sub ReadHeaderGoesBeforeTheFirstBlankLineOnly()
         Dim migrator As New EmailMessageMigrator()
         Dim result As String = migrator.AppendHeaderToMIME("Subject: A" & vbCrLf & vbCrLf & "Body" & vbCrLf & vbCrLf & "More", "X-Read", "1")
