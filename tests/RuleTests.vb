@@ -7,7 +7,7 @@ Imports Xunit
 Public Class RuleTests
 
     Private Shared Function NewFolder(ByVal Name As String, ByVal ParentId As String) As Folder
-        Return New Folder(Nothing, New FolderId(Guid.NewGuid().ToString()), Name, "IPF.Note", New FolderId(ParentId))
+        Return New Folder(New FolderId(Guid.NewGuid().ToString()), Name, "IPF.Note", New FolderId(ParentId))
     End Function
 
     <Fact>

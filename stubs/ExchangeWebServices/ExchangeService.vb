@@ -29,20 +29,16 @@ Namespace Microsoft.Exchange.WebServices.Data
 
     Public Class ImpersonatedUserId
         Public Sub New(ByVal IdType As ConnectingIdType, ByVal Id As String)
-            Me.IdType = IdType
             Me.Id = Id
         End Sub
 
-        Public ReadOnly Property IdType As ConnectingIdType
         Public ReadOnly Property Id As String
     End Class
 
     Public Class ExchangeService
         Public Sub New(ByVal RequestedServerVersion As ExchangeVersion)
-            Me.RequestedServerVersion = RequestedServerVersion
         End Sub
 
-        Public ReadOnly Property RequestedServerVersion As ExchangeVersion
         Public Property Credentials As WebCredentials
         Public Property ImpersonatedUserId As ImpersonatedUserId
         Public Property Url As Uri
@@ -81,7 +77,7 @@ Namespace Microsoft.Exchange.WebServices.Data
                 current.Add(New KeyValuePair(Of String, String)(entry.Key.Id, changeKey))
                 Dim index As Integer = known.FindIndex(Function(k) k.Key = entry.Key.Id)
                 If index < 0 OrElse known(index).Value <> changeKey Then
-                    Dim folder As New Folder(Me, New FolderId(entry.Key.Id, changeKey), entry.Key.DisplayName, entry.Key.FolderClass, New FolderId(entry.Value))
+                    Dim folder As New Folder(New FolderId(entry.Key.Id, changeKey), entry.Key.DisplayName, entry.Key.FolderClass, New FolderId(entry.Value))
                     changes.Add(New FolderChange(If(index < 0, ChangeType.Create, ChangeType.Update), folder.Id, folder))
                 End If
             Next

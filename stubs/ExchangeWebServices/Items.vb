@@ -61,15 +61,13 @@ Namespace Microsoft.Exchange.WebServices.Data
     End Class
 
     Public Class Folder
-        Friend Sub New(ByVal Service As ExchangeService, ByVal Id As FolderId, ByVal DisplayName As String, ByVal FolderClass As String, ByVal ParentFolderId As FolderId)
-            Me.Service = Service
+        Friend Sub New(ByVal Id As FolderId, ByVal DisplayName As String, ByVal FolderClass As String, ByVal ParentFolderId As FolderId)
             Me.Id = Id
             Me.DisplayName = DisplayName
             Me.FolderClass = FolderClass
             Me.ParentFolderId = ParentFolderId
         End Sub
 
-        Public ReadOnly Property Service As ExchangeService
         Public ReadOnly Property Id As FolderId
         Public ReadOnly Property DisplayName As String
         Public ReadOnly Property FolderClass As String
@@ -191,10 +189,7 @@ Namespace Microsoft.Exchange.WebServices.Data
         Inherits PropertyDefinitionBase
 
         Public Sub New(ByVal Name As String)
-            Me.Name = Name
         End Sub
-
-        Public ReadOnly Property Name As String
     End Class
 
     Public Class ItemSchema
@@ -206,13 +201,11 @@ Namespace Microsoft.Exchange.WebServices.Data
         Private ReadOnly _Properties As New List(Of PropertyDefinitionBase)
 
         Public Sub New(ByVal BasePropertySet As BasePropertySet, ByVal ParamArray AdditionalProperties As PropertyDefinitionBase())
-            Me.BasePropertySet = BasePropertySet
             _Properties.AddRange(AdditionalProperties)
         End Sub
 
         Public Shared ReadOnly Property FirstClassProperties As New PropertySet(BasePropertySet.FirstClassProperties)
 
-        Public ReadOnly Property BasePropertySet As BasePropertySet
         Public Property RequestedBodyType As BodyType?
 
         Public ReadOnly Property Count As Integer
