@@ -134,6 +134,26 @@ Public Class JobTests
     End Sub
 
     <Fact>
+    Public Sub SecondRunRemovesAMessageDeletedAtTheSourceAndItsIndexEntry()
+        Dim harness As New Harness()
+        harness.Migrate("alice", "alice-pw")
+        Dim report As String = harness.Messages("Inbox").First(Function(message) File.ReadAllText(message).Contains("Subject: Report"))
+        Dim lunch As String = harness.Messages("Inbox").First(Function(message) message <> report)
+        Dim lunchText As String = File.ReadAllText(lunch)
+        Dim index As String = Path.Combine(harness.DataDirectory, "Migration", "EWS", "alice@main", "Inbox", "index.xml")
+        Assert.Contains(Path.GetFileName(report), File.ReadAllText(index))
+
+        harness.Element("Message", "alice-m2").Remove()
+        harness.SaveDocument()
+        harness.Migrate("alice", "alice-pw")
+
+        Assert.Equal(New String() {lunch}, harness.Messages("Inbox"))
+        Assert.Equal(lunchText, File.ReadAllText(lunch))
+        Assert.DoesNotContain(Path.GetFileName(report), File.ReadAllText(index))
+        Assert.Contains(Path.GetFileName(lunch), File.ReadAllText(index))
+    End Sub
+
+    <Fact>
     Public Sub WrongPasswordEndsTheHierarchySyncOnIts401Path()
         Dim harness As New Harness()
         Dim log As String = harness.Migrate("alice", "wrong")
