@@ -273,9 +273,9 @@ Public Class ContactMigrator
         ' Sensitivity
         Select Case Contact.Sensitivity
             Case Sensitivity.Normal : oContactProperties.Sensitivity = SensitivityChoicesType.Normal
-            Case Sensitivity.Personal : oContactProperties.Sensitivity = SensitivityChoicesType.Confidential
+            Case Sensitivity.Personal : oContactProperties.Sensitivity = SensitivityChoicesType.Personal
             Case Sensitivity.Private : oContactProperties.Sensitivity = SensitivityChoicesType.Private
-            Case Sensitivity.Confidential : oContactProperties.Sensitivity = SensitivityChoicesType.Personal
+            Case Sensitivity.Confidential : oContactProperties.Sensitivity = SensitivityChoicesType.Confidential
         End Select
         Try
 

@@ -416,7 +416,7 @@ Namespace CylaTia.Protocols.EWS
 
     Public NotInheritable Class EWSUtility
         Public Shared Function IsValidEmailAddress(ByVal address As String) As Boolean
-            Throw New NotImplementedException()
+            Return Not String.IsNullOrEmpty(address) AndAlso System.Text.RegularExpressions.Regex.IsMatch(address, "^[^@\s<>()""]+@[^@\s<>()""]+\.[^@\s<>()""]+$")
         End Function
 
         Public Shared Function GetEMailAddress(ByVal address As String, ByVal name As String, ByVal mailboxType As MailboxTypeType?, ByVal flag As Boolean) As EmailAddressType
@@ -428,33 +428,59 @@ Namespace CylaTia.Protocols.EWS
         End Function
     End Class
 
+    ''' <summary>Writes a contact's keyed fields as store properties, one property an entry.</summary>
     Public NotInheritable Class EWSItemContact
         Public Shared Function GetEmailDisplayName(ByVal name As String, ByVal address As String) As String
-            Throw New NotImplementedException()
+            Return If(String.IsNullOrEmpty(name), address, name & " (" & address & ")")
         End Function
 
         Public Shared Function PhysicalAddressIsPopulated(ByVal address As PhysicalAddressDictionaryEntryType) As Boolean
-            Throw New NotImplementedException()
+            Return Not (String.IsNullOrEmpty(address.Street) AndAlso String.IsNullOrEmpty(address.City) AndAlso String.IsNullOrEmpty(address.State) AndAlso String.IsNullOrEmpty(address.PostalCode) AndAlso String.IsNullOrEmpty(address.CountryOrRegion))
         End Function
 
         Public Shared Sub AddPhoneNumber(ByVal list As List(Of PhoneNumberDictionaryEntryType), ByVal key As PhoneNumberKeyType, ByVal number As String)
-            Throw New NotImplementedException()
+            If Not String.IsNullOrEmpty(number) Then list.Add(New PhoneNumberDictionaryEntryType() With {.Key = key, .Value = number})
         End Sub
 
         Public Shared Sub SetEmailAddresses(ByVal storeItem As StoreItem, ByVal id As String, ByVal entries As EmailAddressDictionaryEntryType(), ByVal flag As Boolean)
-            Throw New NotImplementedException()
+            If entries Is Nothing Then Return
+            For Each entry As EmailAddressDictionaryEntryType In entries
+                storeItem.SetProperty(id, "PR_EMAIL" & (CInt(entry.Key) + 1) & "_ADDRESS", entry.Value, -1)
+            Next
         End Sub
+
+        Private Shared ReadOnly PhoneProperties As String() = {"PR_BUSINESS_TELEPHONE_NUMBER", "PR_HOME_TELEPHONE_NUMBER", "PR_MOBILE_TELEPHONE_NUMBER", "PR_BUSINESS_FAX_NUMBER", "PR_PAGER_TELEPHONE_NUMBER"}
 
         Public Shared Sub SetPhoneNumbers(ByVal storeItem As StoreItem, ByVal id As String, ByVal entries As PhoneNumberDictionaryEntryType(), ByVal flag As Boolean)
-            Throw New NotImplementedException()
+            If entries Is Nothing Then Return
+            For Each entry As PhoneNumberDictionaryEntryType In entries
+                storeItem.SetProperty(id, PhoneProperties(entry.Key), entry.Value, -1)
+            Next
         End Sub
 
+        ''' <summary>The address of the kind that field names, as street;city;state;postal code;country.</summary>
         Public Shared Sub SetPhysicalAddress(ByVal storeItem As StoreItem, ByVal id As String, ByVal entries As PhysicalAddressDictionaryEntryType(), ByVal field As DictionaryURIType, ByVal flag As Boolean)
-            Throw New NotImplementedException()
+            Dim key As PhysicalAddressKeyType
+            Select Case field
+                Case DictionaryURIType.PhysicalAddressBusinessStreet : key = PhysicalAddressKeyType.Business
+                Case DictionaryURIType.PhysicalAddressHomeStreet : key = PhysicalAddressKeyType.Home
+                Case DictionaryURIType.PhysicalAddressOtherStreet : key = PhysicalAddressKeyType.Other
+                Case Else : Return
+            End Select
+            If entries Is Nothing Then Return
+            For Each entry As PhysicalAddressDictionaryEntryType In entries
+                If entry.Key = key Then
+                    Dim text As String = String.Join(";", entry.Street, entry.City, entry.State, entry.PostalCode, entry.CountryOrRegion)
+                    storeItem.SetProperty(id, "PR_" & key.ToString().ToUpperInvariant() & "_ADDRESS", TransferEncoding.EncodeMIMEHeader(text, "UTF-8", False, False), -1)
+                End If
+            Next
         End Sub
 
         Public Shared Sub SetIMAddresses(ByVal storeItem As StoreItem, ByVal id As String, ByVal entries As ImAddressDictionaryEntryType(), ByVal flag As Boolean)
-            Throw New NotImplementedException()
+            If entries Is Nothing Then Return
+            For Each entry As ImAddressDictionaryEntryType In entries
+                storeItem.SetProperty(id, "PR_IM_ADDRESS" & (CInt(entry.Key) + 1), entry.Value, -1)
+            Next
         End Sub
     End Class
 

@@ -10,8 +10,10 @@ Namespace PriraTo
     End Module
 
     Public NotInheritable Class TransferEncoding
+        ''' <summary>RFC 2047 encoded-word (base64) when the text is not plain printable ASCII, else the text.</summary>
         Public Shared Function EncodeMIMEHeader(ByVal text As String, ByVal charset As String, ByVal flag1 As Boolean, ByVal flag2 As Boolean) As String
-            Throw New NotImplementedException()
+            If String.IsNullOrEmpty(text) OrElse text.All(Function(c) c >= " "c AndAlso c <= "~"c) Then Return text
+            Return "=?" & charset & "?B?" & Convert.ToBase64String(System.Text.Encoding.GetEncoding(charset).GetBytes(text)) & "?="
         End Function
     End Class
 

@@ -21,6 +21,38 @@ Namespace Microsoft.Exchange.WebServices.Data
         Public Property PhysicalAddresses As PhysicalAddressDictionary
         Public Property PhoneNumbers As PhoneNumberDictionary
         Public Property ImAddresses As ImAddressDictionary
+
+        Friend Overrides Sub Fill(ByVal Data As ItemData)
+            Dim contact As ContactData = CType(Data, ContactData)
+            DisplayName = contact.DisplayName
+            GivenName = contact.GivenName
+            MiddleName = contact.MiddleName
+            Surname = contact.Surname
+            NickName = contact.NickName
+            CompanyName = contact.CompanyName
+            Department = contact.Department
+            AssistantName = contact.AssistantName
+            BusinessHomePage = contact.BusinessHomePage
+            Birthday = contact.Birthday
+            Sensitivity = contact.Sensitivity
+            HasPicture = Attachments.Exists(Function(a) CType(a, FileAttachment).IsContactPhoto)
+            EmailAddresses = New EmailAddressDictionary()
+            For Each entry As EmailAddressData In contact.EmailAddresses
+                EmailAddresses(entry.Key) = New EmailAddress() With {.Name = entry.Name, .Address = entry.Address, .RoutingType = "SMTP"}
+            Next
+            PhysicalAddresses = New PhysicalAddressDictionary()
+            For Each entry As PhysicalAddressData In contact.PhysicalAddresses
+                PhysicalAddresses(entry.Key) = New PhysicalAddressEntry() With {.Street = entry.Street, .City = entry.City, .State = entry.State, .PostalCode = entry.PostalCode, .CountryOrRegion = entry.CountryOrRegion}
+            Next
+            PhoneNumbers = New PhoneNumberDictionary()
+            For Each entry As KeyedText(Of PhoneNumberKey) In contact.PhoneNumbers
+                PhoneNumbers(entry.Key) = entry.Text
+            Next
+            ImAddresses = New ImAddressDictionary()
+            For Each entry As KeyedText(Of ImAddressKey) In contact.ImAddresses
+                ImAddresses(entry.Key) = entry.Text
+            Next
+        End Sub
     End Class
 
     Public Enum Sensitivity

@@ -155,6 +155,11 @@ Namespace Microsoft.Exchange.WebServices.Data
                 Throw New ServiceResponseException(ServiceError.ErrorItemNotFound, "The specified object was not found in the store.")
             End If
             ItemClass = data.ItemClass
+            If data.Body IsNot Nothing Then Body = New MessageBody() With {.BodyType = data.Body.BodyType, .Text = data.Body.Text}
+            Attachments.Clear()
+            For Each attachment As AttachmentData In data.Attachments
+                Attachments.Add(New FileAttachment() With {.Name = attachment.Name, .IsInline = attachment.IsInline, .IsContactPhoto = attachment.IsContactPhoto, .LastModifiedTime = attachment.LastModifiedTime, .Data = attachment.Content})
+            Next
             Fill(data)
         End Sub
 

@@ -88,6 +88,7 @@ Namespace Microsoft.Exchange.WebServices.Data
         <XmlElement("Folder")>
         Public Property Folders As New List(Of FolderData)
         <XmlElement("Message", GetType(MessageData))>
+        <XmlElement("Contact", GetType(ContactData))>
         Public Property Items As New List(Of ItemData)
 
         Friend Function ChangeKey(ByVal ParentId As String) As String
@@ -98,6 +99,9 @@ Namespace Microsoft.Exchange.WebServices.Data
     Public MustInherit Class ItemData
         <XmlAttribute()> Public Property Id As String
         <XmlAttribute()> Public Property ItemClass As String
+        Public Property Body As BodyData
+        <XmlElement("FileAttachment")>
+        Public Property Attachments As New List(Of AttachmentData)
 
         Friend Function ChangeKey() As String
             Return ServerDocument.Hash(ServerDocument.Serialise(Me))
@@ -114,6 +118,63 @@ Namespace Microsoft.Exchange.WebServices.Data
 
         Friend Overrides Function CreateItem() As Item
             Return New EmailMessage()
+        End Function
+    End Class
+
+    Public Class BodyData
+        <XmlAttribute()> Public Property BodyType As BodyType = BodyType.Text
+        <XmlText()> Public Property Text As String
+    End Class
+
+    Public Class AttachmentData
+        <XmlAttribute()> Public Property Name As String
+        <XmlAttribute()> Public Property IsInline As Boolean
+        <XmlAttribute()> Public Property IsContactPhoto As Boolean
+        <XmlAttribute()> Public Property LastModifiedTime As DateTime
+        <XmlText(DataType:="base64Binary")> Public Property Content As Byte()
+    End Class
+
+    ''' <summary>An entry of a contact's keyed field: its key and its text.</summary>
+    Public Class KeyedText(Of TKey)
+        <XmlAttribute()> Public Property Key As TKey
+        <XmlText()> Public Property Text As String
+    End Class
+
+    Public Class EmailAddressData
+        <XmlAttribute()> Public Property Key As EmailAddressKey
+        <XmlAttribute()> Public Property Name As String
+        <XmlAttribute()> Public Property Address As String
+    End Class
+
+    Public Class PhysicalAddressData
+        <XmlAttribute()> Public Property Key As PhysicalAddressKey
+        <XmlAttribute()> Public Property Street As String
+        <XmlAttribute()> Public Property City As String
+        <XmlAttribute()> Public Property State As String
+        <XmlAttribute()> Public Property PostalCode As String
+        <XmlAttribute()> Public Property CountryOrRegion As String
+    End Class
+
+    Public Class ContactData
+        Inherits ItemData
+        <XmlAttribute()> Public Property DisplayName As String
+        <XmlAttribute()> Public Property GivenName As String
+        <XmlAttribute()> Public Property MiddleName As String
+        <XmlAttribute()> Public Property Surname As String
+        <XmlAttribute()> Public Property NickName As String
+        <XmlAttribute()> Public Property CompanyName As String
+        <XmlAttribute()> Public Property Department As String
+        <XmlAttribute()> Public Property AssistantName As String
+        <XmlAttribute()> Public Property BusinessHomePage As String
+        <XmlAttribute()> Public Property Sensitivity As Sensitivity
+        Public Property Birthday As Date?
+        <XmlElement("EmailAddress")> Public Property EmailAddresses As New List(Of EmailAddressData)
+        <XmlElement("PhysicalAddress")> Public Property PhysicalAddresses As New List(Of PhysicalAddressData)
+        <XmlElement("PhoneNumber")> Public Property PhoneNumbers As New List(Of KeyedText(Of PhoneNumberKey))
+        <XmlElement("ImAddress")> Public Property ImAddresses As New List(Of KeyedText(Of ImAddressKey))
+
+        Friend Overrides Function CreateItem() As Item
+            Return New Contact()
         End Function
     End Class
 
