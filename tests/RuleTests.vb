@@ -64,8 +64,8 @@ Public Class RuleTests
         Dim harness As New Harness()
         Dim log As String = harness.Migrate("alice", "alice-pw", ResultSetLimit:=1)
         Assert.Equal(2, harness.Messages("Inbox").Length)
-        ' Two pages for the Inbox's two messages, one for Projects, two for the two contacts.
-        Assert.Equal(5, Text.RegularExpressions.Regex.Matches(log, "Imported 1 items").Count)
+        ' Two pages for the Inbox's two messages, one for Projects, two for the contacts and four for the appointments.
+        Assert.Equal(9, Text.RegularExpressions.Regex.Matches(log, "Imported 1 items").Count)
     End Sub
 
     <Fact>

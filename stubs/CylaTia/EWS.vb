@@ -412,7 +412,7 @@ Namespace CylaTia.Protocols.EWS
         Public Property Value As String
     End Class
 
-    ' ---- Helpers (behaviour comes with the contact and appointment issues) ----
+    ' ---- Helpers ----
 
     Public NotInheritable Class EWSUtility
         Public Shared Function IsValidEmailAddress(ByVal address As String) As Boolean
@@ -420,11 +420,12 @@ Namespace CylaTia.Protocols.EWS
         End Function
 
         Public Shared Function GetEMailAddress(ByVal address As String, ByVal name As String, ByVal mailboxType As MailboxTypeType?, ByVal flag As Boolean) As EmailAddressType
-            Throw New NotImplementedException()
+            Return New EmailAddressType() With {.EmailAddress = address, .Name = name, .MailboxType = If(mailboxType, MailboxTypeType.Unknown)}
         End Function
 
+        ''' <summary>A new change key each call.</summary>
         Public Shared Function GetCurrentChangeKey() As String
-            Throw New NotImplementedException()
+            Return Convert.ToBase64String(Guid.NewGuid().ToByteArray())
         End Function
     End Class
 
@@ -486,9 +487,14 @@ Namespace CylaTia.Protocols.EWS
 
     Public Class EWSItemBase
 
+        ''' <summary>The start zone of a calendar item and its bias at the item's start.</summary>
         Public Class CalendarItemTimeZoneInfo
             Public Sub New(ByVal item As CalendarItemType, ByVal flag As Boolean)
-                Throw New NotImplementedException()
+                StartTime = New ZoneTime()
+                If item.StartTimeZone Is Nothing Then Return
+                StartTime.TimeZoneId = item.StartTimeZone.Id
+                Dim bias As Integer
+                If GetTimeZoneBias(item.StartTimeZone, item.Start, item.StartTimeZone.Id, bias) Then StartTime.Bias = -bias
             End Sub
 
             Public ReadOnly Property StartTime As ZoneTime
@@ -499,56 +505,183 @@ Namespace CylaTia.Protocols.EWS
                 Public Property Bias As Integer
             End Class
 
+            ''' <summary>Minus the UTC offset in minutes at that date: from the system zone of that id, else the definition's first period.</summary>
             Public Shared Function GetTimeZoneBias(ByVal zone As TimeZoneDefinitionType, ByVal [date] As Date, ByVal timeZoneId As String, ByRef bias As Integer) As Boolean
-                Throw New NotImplementedException()
+                If TimeZoneBias.GetTimeZoneBiasById([date], timeZoneId, bias) Then Return True
+                If zone Is Nothing OrElse zone.Periods Is Nothing OrElse zone.Periods.Length = 0 Then Return False
+                bias = CInt(System.Xml.XmlConvert.ToTimeSpan(zone.Periods(0).Bias).TotalMinutes)
+                Return True
             End Function
         End Class
 
+        ''' <summary>PR_HTML for an HTML body.</summary>
         Public Shared Sub SetCylaTiaBodyProperty(ByVal storeItem As StoreItem, ByVal id As String, ByVal body As BodyType, ByVal flag As Boolean)
-            Throw New NotImplementedException()
+            If body IsNot Nothing AndAlso body.BodyType1 = BodyTypeType.HTML AndAlso Not String.IsNullOrEmpty(body.Value) Then
+                storeItem.SetProperty(id, "PR_HTML", body.Value, -1)
+            End If
         End Sub
 
+        ''' <summary>The pattern's kind and fields, and the range's kind and fields, as PR_BNP_Recurrence* properties.</summary>
         Public Shared Sub SetCylaTiaRecurrenceProperties(ByVal pattern As RecurrencePatternBaseType, ByVal range As RecurrenceRangeBaseType, ByVal storeItem As StoreItem, ByVal id As String, ByVal tzInfo As CalendarItemTimeZoneInfo)
-            Throw New NotImplementedException()
+            For Each part As Object In New Object() {pattern, range}
+                If part Is Nothing Then Continue For
+                Dim kind As String = part.GetType().Name
+                storeItem.SetProperty(id, If(TypeOf part Is RecurrencePatternBaseType, "PR_BNP_RecurrencePattern", "PR_BNP_RecurrenceRange"), kind.Substring(0, kind.IndexOf("Recurrence")), -1)
+                For Each field As Reflection.PropertyInfo In part.GetType().GetProperties()
+                    storeItem.SetProperty(id, "PR_BNP_Recurrence" & field.Name, field.GetValue(part, Nothing), -1)
+                Next
+            Next
         End Sub
     End Class
 
     Public Class EWSItemCalendar
 
         Public Class TimeZones
+            ''' <summary>The system zone of that id, or Nothing.</summary>
             Public Shared Function GetTimeZone(ByVal id As String) As InteropTimeZoneInfo
-                Throw New NotImplementedException()
+                Dim zone As TimeZoneInfo = TimeZoneBias.FindSystemZone(id)
+                Return If(zone Is Nothing, Nothing, New InteropTimeZoneInfo(zone))
             End Function
         End Class
 
+        ''' <summary>The bias of a UTC offset as xs:duration in minutes: +01:00 gives -PT60M.</summary>
         Public Shared Function FormatBiasFromOffset(ByVal offset As TimeSpan) As String
-            Throw New NotImplementedException()
+            Dim minutes As Integer = -CInt(offset.TotalMinutes)
+            Return If(minutes < 0, "-", "") & "PT" & Math.Abs(minutes) & "M"
         End Function
 
         Public Shared Sub AddRecurrentDayTransition(ByVal transitions As List(Of TransitionType), ByVal kind As TransitionTargetKindType, ByVal target As String, ByVal changeDate As Date, ByVal occurrence As Integer)
-            Throw New NotImplementedException()
+            transitions.Add(New RecurringDayTransitionType() With {
+                .To = New TransitionTargetType() With {.Kind = kind, .Value = target},
+                .TimeOffset = "PT" & changeDate.Hour & "H" & changeDate.Minute & "M",
+                .Month = changeDate.Month,
+                .DayOfWeek = changeDate.DayOfWeek.ToString(),
+                .Occurrence = occurrence})
         End Sub
 
+        ''' <summary>The week of the month a change day falls in; the fifth is the last, -1.</summary>
         Public Shared Function GetOccurrenceFromChangeDay(ByVal changeDay As Integer) As Integer
-            Throw New NotImplementedException()
+            Dim occurrence As Integer = (changeDay - 1) \ 7 + 1
+            Return If(occurrence = 5, -1, occurrence)
         End Function
 
         Public Shared Function GetTimeZoneAttribute(ByVal item As CalendarItemType) As String
-            Throw New NotImplementedException()
+            If item.StartTimeZone Is Nothing OrElse String.IsNullOrEmpty(item.StartTimeZone.Id) Then Return ""
+            Return "TZID=" & item.StartTimeZone.Id
         End Function
 
+        ''' <summary>Adds the item as the master VEVENT.</summary>
         Public Shared Function GenerateVCALENDAR(ByVal cal As VCalendar, ByVal item As CalendarItemType, ByVal uid As String) As Boolean
-            Throw New NotImplementedException()
+            SetVEventProperties(cal.AddSection("VEVENT", -1), item, uid, If(item.StartTimeZone Is Nothing, "", item.StartTimeZone.Id))
+            Return True
         End Function
 
+        ''' <summary>
+        ''' Writes the item's fields to the VEVENT. A UTC date is written as UTC; any other is the
+        ''' zone-local time of tzid; an all-day date is a DATE.
+        ''' </summary>
         Public Shared Sub SetVEventProperties(ByVal section As VDataSection, ByVal item As CalendarItemType, ByVal uid As String, ByVal tzid As String)
-            Throw New NotImplementedException()
+            section.SetValue("UID", uid, "", False, False)
+            If Not String.IsNullOrEmpty(item.Subject) Then section.SetValue("SUMMARY", VDataSection.EscapeVDataValue(item.Subject), "", False, False)
+            If Not String.IsNullOrEmpty(item.Location) Then section.SetValue("LOCATION", VDataSection.EscapeVDataValue(item.Location), "", False, False)
+            If item.Body IsNot Nothing AndAlso Not String.IsNullOrEmpty(item.Body.Value) Then
+                section.SetValue("DESCRIPTION", VDataSection.EscapeVDataValue(If(item.Body.BodyType1 = BodyTypeType.HTML, modStrings.StripTags(item.Body.Value, True), item.Body.Value)), "", False, False)
+            End If
+            Dim parameters As String = ""
+            If item.StartSpecified Then section.SetValue("DTSTART", FormatDate(item.Start, item.IsAllDayEvent, tzid, parameters), parameters, False, False)
+            If item.EndSpecified Then section.SetValue("DTEND", FormatDate(item.End, item.IsAllDayEvent, tzid, parameters), parameters, False, False)
+            Select Case item.Sensitivity
+                Case SensitivityChoicesType.Personal, SensitivityChoicesType.Private : section.SetValue("CLASS", "PRIVATE", "", False, False)
+                Case SensitivityChoicesType.Confidential : section.SetValue("CLASS", "CONFIDENTIAL", "", False, False)
+            End Select
+            If item.IsRecurring AndAlso item.Recurrence IsNot Nothing Then section.SetValue("RRULE", FormatRecurrenceRule(item.Recurrence), "", False, False)
+            For Each deleted As DeletedOccurrenceInfoType In If(item.DeletedOccurrences, {})
+                Dim value As String = FormatDate(deleted.Start, item.IsAllDayEvent, tzid, parameters)
+                section.AddValue("EXDATE" & If(parameters = "", "", ";" & parameters), value)
+            Next
+            If item.Organizer IsNot Nothing AndAlso item.Organizer.Item IsNot Nothing Then
+                section.SetValue("ORGANIZER", "mailto:" & item.Organizer.Item.EmailAddress, "CN=""" & item.Organizer.Item.Name & """", False, False)
+            End If
+            For Each attendee As AttendeeType In If(item.RequiredAttendees, {})
+                AddAttendee(section, attendee, "REQ-PARTICIPANT")
+            Next
+            For Each attendee As AttendeeType In If(item.OptionalAttendees, {})
+                AddAttendee(section, attendee, "OPT-PARTICIPANT")
+            Next
         End Sub
+
+        Private Shared Function FormatDate(ByVal value As Date, ByVal allDay As Boolean, ByVal tzid As String, ByRef parameters As String) As String
+            Dim local As Boolean = value.Kind <> DateTimeKind.Utc AndAlso Not String.IsNullOrEmpty(tzid)
+            parameters = If(allDay, "VALUE=DATE", If(local, "TZID=" & tzid, ""))
+            Return VDataUtility.FormatVDataDate(value, allDay, 0, local)
+        End Function
+
+        Private Shared Sub AddAttendee(ByVal section As VDataSection, ByVal attendee As AttendeeType, ByVal role As String)
+            Dim parameters As String = ";CN=""" & attendee.Mailbox.Name & """;ROLE=" & role
+            If attendee.ResponseTypeSpecified Then
+                Select Case attendee.ResponseType
+                    Case ResponseTypeType.Accept, ResponseTypeType.Organizer : parameters &= ";PARTSTAT=ACCEPTED"
+                    Case ResponseTypeType.Tentative : parameters &= ";PARTSTAT=TENTATIVE"
+                    Case ResponseTypeType.Decline : parameters &= ";PARTSTAT=DECLINED"
+                    Case Else : parameters &= ";PARTSTAT=NEEDS-ACTION"
+                End Select
+            End If
+            section.AddValue("ATTENDEE" & parameters, "mailto:" & attendee.Mailbox.EmailAddress)
+        End Sub
+
+        Private Shared Function FormatDays(ByVal day As DayOfWeekType) As String
+            Select Case day
+                Case DayOfWeekType.Day : Return "SU,MO,TU,WE,TH,FR,SA"
+                Case DayOfWeekType.Weekday : Return "MO,TU,WE,TH,FR"
+                Case DayOfWeekType.WeekendDay : Return "SA,SU"
+                Case Else : Return day.ToString().Substring(0, 2).ToUpperInvariant()
+            End Select
+        End Function
+
+        ''' <summary>The RRULE value of a pattern and its range.</summary>
+        Private Shared Function FormatRecurrenceRule(ByVal recurrence As RecurrenceType) As String
+            Dim rule As New List(Of String)
+            Dim pattern As RecurrencePatternBaseType = recurrence.Item
+            If TypeOf pattern Is DailyRecurrencePatternType Then
+                rule.Add("FREQ=DAILY")
+            ElseIf TypeOf pattern Is WeeklyRecurrencePatternType Then
+                rule.Add("FREQ=WEEKLY")
+                Dim days As IEnumerable(Of String) = CType(pattern, WeeklyRecurrencePatternType).DaysOfWeek.Split(" "c).Select(Function(d) FormatDays(CType([Enum].Parse(GetType(DayOfWeekType), d), DayOfWeekType)))
+                rule.Add("BYDAY=" & String.Join(",", days))
+            ElseIf TypeOf pattern Is AbsoluteMonthlyRecurrencePatternType Then
+                rule.Add("FREQ=MONTHLY")
+                rule.Add("BYMONTHDAY=" & CType(pattern, AbsoluteMonthlyRecurrencePatternType).DayOfMonth)
+            ElseIf TypeOf pattern Is RelativeMonthlyRecurrencePatternType Then
+                Dim relative As RelativeMonthlyRecurrencePatternType = CType(pattern, RelativeMonthlyRecurrencePatternType)
+                rule.Add("FREQ=MONTHLY")
+                rule.Add("BYDAY=" & FormatDays(relative.DaysOfWeek))
+                rule.Add("BYSETPOS=" & If(relative.DayOfWeekIndex = DayOfWeekIndexType.Last, -1, CInt(relative.DayOfWeekIndex) + 1))
+            ElseIf TypeOf pattern Is AbsoluteYearlyRecurrencePatternType Then
+                Dim yearly As AbsoluteYearlyRecurrencePatternType = CType(pattern, AbsoluteYearlyRecurrencePatternType)
+                rule.Add("FREQ=YEARLY")
+                rule.Add("BYMONTH=" & (CInt(yearly.Month) + 1))
+                rule.Add("BYMONTHDAY=" & yearly.DayOfMonth)
+            ElseIf TypeOf pattern Is RelativeYearlyRecurrencePatternType Then
+                Dim relative As RelativeYearlyRecurrencePatternType = CType(pattern, RelativeYearlyRecurrencePatternType)
+                rule.Add("FREQ=YEARLY")
+                rule.Add("BYMONTH=" & (CInt(relative.Month) + 1))
+                rule.Add("BYDAY=" & FormatDays(relative.DaysOfWeek))
+                rule.Add("BYSETPOS=" & If(relative.DayOfWeekIndex = DayOfWeekIndexType.Last, -1, CInt(relative.DayOfWeekIndex) + 1))
+            End If
+            If TypeOf pattern Is IntervalRecurrencePatternBaseType Then rule.Add("INTERVAL=" & CType(pattern, IntervalRecurrencePatternBaseType).Interval)
+            If TypeOf recurrence.Item1 Is NumberedRecurrenceRangeType Then
+                rule.Add("COUNT=" & CType(recurrence.Item1, NumberedRecurrenceRangeType).NumberOfOccurrences)
+            ElseIf TypeOf recurrence.Item1 Is EndDateRecurrenceRangeType Then
+                rule.Add("UNTIL=" & VDataUtility.FormatVDataDate(CType(recurrence.Item1, EndDateRecurrenceRangeType).EndDate, False, 0, False))
+            End If
+            Return String.Join(";", rule)
+        End Function
     End Class
 
     Public NotInheritable Class AppoiontmentBiasInfo
+        ''' <summary>The date plus bias minutes: a zone-local time, not UTC.</summary>
         Public Shared Function ToLocalTime(ByVal [date] As Date, ByVal bias As Integer) As Date
-            Throw New NotImplementedException()
+            Return DateTime.SpecifyKind([date].AddMinutes(bias), DateTimeKind.Unspecified)
         End Function
     End Class
 

@@ -5,8 +5,12 @@ Namespace Microsoft.Exchange.WebServices.Data
     Public Class Appointment
         Inherits Item
 
+        ''' <summary>Any appointment of the mailbox, an exception inside its master included.</summary>
         Public Shared Function Bind(ByVal service As ExchangeService, ByVal id As ItemId) As Appointment
-            Throw New NotImplementedException()
+            Dim appointment As New Appointment()
+            appointment.Initialise(service, id, "IPM.Appointment")
+            appointment.Load()
+            Return appointment
         End Function
 
         Public Property ICalUid As String
@@ -32,6 +36,62 @@ Namespace Microsoft.Exchange.WebServices.Data
         Public Property LastOccurrence As OccurrenceInfo
         Public Property ModifiedOccurrences As OccurrenceInfoCollection
         Public Property DeletedOccurrences As DeletedOccurrenceInfoCollection
+
+        ''' <summary>An exception takes its master's class, uid, zones, all-day flag and organizer.</summary>
+        Friend Overrides Sub Fill(ByVal Data As ItemData)
+            Dim appointment As AppointmentData = CType(Data, AppointmentData)
+            Dim series As AppointmentData = If(appointment.Master, appointment)
+            ItemClass = series.ItemClass
+            ICalUid = series.ICalUid
+            Subject = appointment.Subject
+            Location = appointment.Location
+            If Body Is Nothing Then Body = New MessageBody() With {.BodyType = BodyType.Text, .Text = ""}
+            Categories = New StringList()
+            Categories.AddRange(appointment.Categories)
+            Sensitivity = appointment.Sensitivity
+            IsAllDayEvent = series.IsAllDayEvent
+            TimeZone = series.TimeZone
+            If Not String.IsNullOrEmpty(series.StartTimeZone) Then StartTimeZone = System.TimeZoneInfo.FindSystemTimeZoneById(series.StartTimeZone)
+            If Not String.IsNullOrEmpty(series.EndTimeZone) Then EndTimeZone = System.TimeZoneInfo.FindSystemTimeZoneById(series.EndTimeZone)
+            Start = ItemData.LocalTime(appointment.Start)
+            [End] = ItemData.LocalTime(appointment.End)
+            Organizer = Recipient(Of EmailAddress)(series.Organizer)
+            OptionalAttendees = New AttendeeCollection()
+            OptionalAttendees.AddRange(appointment.OptionalAttendees.Select(AddressOf Recipient(Of Attendee)))
+            RequiredAttendees = New AttendeeCollection()
+            RequiredAttendees.AddRange(appointment.RequiredAttendees.Select(AddressOf Recipient(Of Attendee)))
+            LegacyFreeBusyStatus = appointment.LegacyFreeBusyStatus
+            MyResponseType = appointment.MyResponseType
+            ReminderMinutesBeforeStart = appointment.ReminderMinutesBeforeStart
+            LastModifiedTime = ItemData.LocalTime(appointment.LastModifiedTime)
+            If appointment.Master IsNot Nothing Then
+                AppointmentType = AppointmentType.Exception
+            ElseIf appointment.Recurrence IsNot Nothing Then
+                AppointmentType = AppointmentType.RecurringMaster
+                Recurrence = Recurrence.FromData(appointment.Recurrence)
+            End If
+            If appointment.LastOccurrence IsNot Nothing Then LastOccurrence = Occurrence(appointment.LastOccurrence)
+            If appointment.Exceptions.Count > 0 Then
+                ModifiedOccurrences = New OccurrenceInfoCollection()
+                ModifiedOccurrences.AddRange(appointment.Exceptions.Select(Function(e) Occurrence(New OccurrenceData() With {.Id = e.Id, .Start = e.Start, .End = e.End, .OriginalStart = e.OriginalStart})))
+            End If
+            If appointment.DeletedOccurrences.Count > 0 Then
+                DeletedOccurrences = New DeletedOccurrenceInfoCollection()
+                DeletedOccurrences.AddRange(appointment.DeletedOccurrences.Select(Function(d) New DeletedOccurrenceInfo() With {.OriginalStart = ItemData.LocalTime(d.OriginalStart)}))
+            End If
+        End Sub
+
+        Private Shared Function Recipient(Of T As {EmailAddress, New})(ByVal Data As RecipientData) As T
+            If Data Is Nothing Then Return Nothing
+            Dim result As New T() With {.Name = Data.Name, .Address = Data.Address, .RoutingType = Data.RoutingType, .MailboxType = Data.MailboxType}
+            Dim attendee As Attendee = TryCast(result, Attendee)
+            If attendee IsNot Nothing Then attendee.ResponseType = Data.ResponseType
+            Return result
+        End Function
+
+        Private Shared Function Occurrence(ByVal Data As OccurrenceData) As OccurrenceInfo
+            Return New OccurrenceInfo() With {.ItemId = New ItemId(Data.Id), .Start = ItemData.LocalTime(Data.Start), .End = ItemData.LocalTime(Data.End), .OriginalStart = ItemData.LocalTime(Data.OriginalStart)}
+        End Function
     End Class
 
     ' Same numbering as CylaTia.Protocols.EWS.CalendarItemTypeType.
@@ -102,6 +162,26 @@ Namespace Microsoft.Exchange.WebServices.Data
         Public Property EndDate As Date?
         ''' <summary>Nothing when the series is not limited by a count.</summary>
         Public Property NumberOfOccurrences As Integer?
+
+        ''' <summary>The pattern the document names, with its range.</summary>
+        Friend Shared Function FromData(ByVal Data As RecurrenceData) As Recurrence
+            Dim result As Recurrence
+            Select Case Data.Pattern
+                Case "Daily" : result = New DailyPattern() With {.Interval = Data.Interval}
+                Case "Weekly"
+                    Dim weekly As New WeeklyPattern() With {.Interval = Data.Interval, .FirstDayOfWeek = Data.FirstDayOfWeek}
+                    weekly.DaysOfTheWeek.AddRange(Data.DaysOfTheWeek)
+                    result = weekly
+                Case "Monthly" : result = New MonthlyPattern() With {.Interval = Data.Interval, .DayOfMonth = Data.DayOfMonth}
+                Case "RelativeMonthly" : result = New RelativeMonthlyPattern() With {.Interval = Data.Interval, .DayOfTheWeek = Data.DayOfTheWeek, .DayOfTheWeekIndex = Data.DayOfTheWeekIndex}
+                Case "Yearly" : result = New YearlyPattern() With {.Month = Data.Month, .DayOfMonth = Data.DayOfMonth}
+                Case Else : result = New RelativeYearlyPattern() With {.Month = Data.Month, .DayOfTheWeek = Data.DayOfTheWeek, .DayOfTheWeekIndex = Data.DayOfTheWeekIndex}
+            End Select
+            result.StartDate = Data.StartDate
+            If Data.EndDateSpecified Then result.EndDate = Data.EndDate
+            If Data.NumberOfOccurrencesSpecified Then result.NumberOfOccurrences = Data.NumberOfOccurrences
+            Return result
+        End Function
 
         Public Class DailyPattern
             Inherits Recurrence

@@ -74,7 +74,8 @@ Namespace Microsoft.Exchange.WebServices.Data
         Friend Function FindItem(ByVal Id As String) As ItemData
             For Each entry As KeyValuePair(Of FolderData, String) In AllFolders()
                 For Each item As ItemData In entry.Key.Items
-                    If item.Id = Id Then Return item
+                    Dim found As ItemData = item.Find(Id)
+                    If found IsNot Nothing Then Return found
                 Next
             Next
             Return Nothing
@@ -89,6 +90,7 @@ Namespace Microsoft.Exchange.WebServices.Data
         Public Property Folders As New List(Of FolderData)
         <XmlElement("Message", GetType(MessageData))>
         <XmlElement("Contact", GetType(ContactData))>
+        <XmlElement("Appointment", GetType(AppointmentData))>
         Public Property Items As New List(Of ItemData)
 
         Friend Function ChangeKey(ByVal ParentId As String) As String
@@ -108,6 +110,16 @@ Namespace Microsoft.Exchange.WebServices.Data
         End Function
 
         Friend MustOverride Function CreateItem() As Item
+
+        ''' <summary>This item, or one held inside it, with that id.</summary>
+        Friend Overridable Function Find(ByVal Id As String) As ItemData
+            Return If(Me.Id = Id, Me, Nothing)
+        End Function
+
+        ''' <summary>The document's times are UTC; the managed API gives them in local time.</summary>
+        Friend Shared Function LocalTime(ByVal Value As DateTime) As DateTime
+            Return If(Value.Kind = DateTimeKind.Local, Value, DateTime.SpecifyKind(Value, DateTimeKind.Utc).ToLocalTime())
+        End Function
     End Class
 
     Public Class MessageData
@@ -175,6 +187,80 @@ Namespace Microsoft.Exchange.WebServices.Data
 
         Friend Overrides Function CreateItem() As Item
             Return New Contact()
+        End Function
+    End Class
+
+    Public Class RecipientData
+        <XmlAttribute()> Public Property Name As String
+        <XmlAttribute()> Public Property Address As String
+        <XmlAttribute()> Public Property RoutingType As String = "SMTP"
+        <XmlAttribute()> Public Property MailboxType As MailboxType
+        <XmlAttribute()> Public Property ResponseType As MeetingResponseType
+    End Class
+
+    Public Class OccurrenceData
+        <XmlAttribute()> Public Property Id As String
+        <XmlAttribute()> Public Property Start As DateTime
+        <XmlAttribute()> Public Property [End] As DateTime
+        <XmlAttribute()> Public Property OriginalStart As DateTime
+    End Class
+
+    ''' <summary>A series: its pattern (Daily, Weekly, Monthly, RelativeMonthly, Yearly, RelativeYearly) and range.</summary>
+    Public Class RecurrenceData
+        <XmlAttribute()> Public Property Pattern As String
+        <XmlAttribute()> Public Property Interval As Integer = 1
+        <XmlAttribute()> Public Property DaysOfTheWeek As DayOfTheWeek()
+        <XmlAttribute()> Public Property FirstDayOfWeek As DayOfWeek
+        <XmlAttribute()> Public Property DayOfMonth As Integer
+        <XmlAttribute()> Public Property DayOfTheWeek As DayOfTheWeek
+        <XmlAttribute()> Public Property DayOfTheWeekIndex As DayOfTheWeekIndex
+        <XmlAttribute()> Public Property Month As Month = Month.January
+        <XmlAttribute(DataType:="date")> Public Property StartDate As DateTime
+        <XmlAttribute(DataType:="date")> Public Property EndDate As DateTime
+        <XmlIgnore()> Public Property EndDateSpecified As Boolean
+        <XmlAttribute()> Public Property NumberOfOccurrences As Integer
+        <XmlIgnore()> Public Property NumberOfOccurrencesSpecified As Boolean
+    End Class
+
+    ''' <summary>An appointment; an Exception inside a recurring master is one of its modified occurrences.</summary>
+    Public Class AppointmentData
+        Inherits ItemData
+        <XmlAttribute()> Public Property ICalUid As String
+        <XmlAttribute()> Public Property Subject As String
+        <XmlAttribute()> Public Property Location As String
+        <XmlAttribute()> Public Property IsAllDayEvent As Boolean
+        <XmlAttribute()> Public Property TimeZone As String
+        <XmlAttribute()> Public Property StartTimeZone As String
+        <XmlAttribute()> Public Property EndTimeZone As String
+        <XmlAttribute()> Public Property Start As DateTime
+        <XmlAttribute()> Public Property [End] As DateTime
+        <XmlAttribute()> Public Property OriginalStart As DateTime
+        <XmlAttribute()> Public Property Sensitivity As Sensitivity
+        <XmlAttribute()> Public Property LegacyFreeBusyStatus As LegacyFreeBusyStatus = LegacyFreeBusyStatus.Busy
+        <XmlAttribute()> Public Property MyResponseType As MeetingResponseType = MeetingResponseType.Organizer
+        <XmlAttribute()> Public Property ReminderMinutesBeforeStart As Integer = 15
+        <XmlAttribute()> Public Property LastModifiedTime As DateTime
+        <XmlElement("Category")> Public Property Categories As New List(Of String)
+        Public Property Organizer As RecipientData
+        <XmlElement("RequiredAttendee")> Public Property RequiredAttendees As New List(Of RecipientData)
+        <XmlElement("OptionalAttendee")> Public Property OptionalAttendees As New List(Of RecipientData)
+        Public Property Recurrence As RecurrenceData
+        Public Property LastOccurrence As OccurrenceData
+        <XmlElement("Exception")> Public Property Exceptions As New List(Of AppointmentData)
+        <XmlElement("DeletedOccurrence")> Public Property DeletedOccurrences As New List(Of OccurrenceData)
+        ''' <summary>The recurring master of an exception.</summary>
+        Friend Master As AppointmentData
+
+        Friend Overrides Function CreateItem() As Item
+            Return New Appointment()
+        End Function
+
+        Friend Overrides Function Find(ByVal Id As String) As ItemData
+            For Each exception As AppointmentData In Exceptions
+                exception.Master = Me
+                If exception.Id = Id Then Return exception
+            Next
+            Return MyBase.Find(Id)
         End Function
     End Class
 
