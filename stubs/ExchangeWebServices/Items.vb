@@ -155,6 +155,12 @@ Namespace Microsoft.Exchange.WebServices.Data
                 Throw New ServiceResponseException(ServiceError.ErrorItemNotFound, "The specified object was not found in the store.")
             End If
             ItemClass = data.ItemClass
+            If data.Mime IsNot Nothing Then
+                ' MIME lines end in CRLF; the XML reader has folded them to LF.
+                Dim mime As String = data.Mime.TrimStart(ChrW(13), ChrW(10)).Replace(vbCrLf, vbLf).Replace(vbLf, vbCrLf)
+                MimeContent = New MimeContent() With {.CharacterSet = "UTF-8", .Content = Encoding.UTF8.GetBytes(mime)}
+                Size = MimeContent.Content.Length
+            End If
             If data.Body IsNot Nothing Then Body = New MessageBody() With {.BodyType = data.Body.BodyType, .Text = data.Body.Text}
             Attachments.Clear()
             For Each attachment As AttachmentData In data.Attachments
@@ -175,10 +181,6 @@ Namespace Microsoft.Exchange.WebServices.Data
         Friend Overrides Sub Fill(ByVal Data As ItemData)
             Dim message As MessageData = CType(Data, MessageData)
             IsRead = message.IsRead
-            ' MIME lines end in CRLF; the XML reader has folded them to LF.
-            Dim mime As String = If(message.Mime, "").TrimStart(ChrW(13), ChrW(10)).Replace(vbCrLf, vbLf).Replace(vbLf, vbCrLf)
-            MimeContent = New MimeContent() With {.CharacterSet = "UTF-8", .Content = Encoding.UTF8.GetBytes(mime)}
-            Size = MimeContent.Content.Length
         End Sub
     End Class
 

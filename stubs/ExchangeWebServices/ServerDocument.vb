@@ -101,6 +101,8 @@ Namespace Microsoft.Exchange.WebServices.Data
     Public MustInherit Class ItemData
         <XmlAttribute()> Public Property Id As String
         <XmlAttribute()> Public Property ItemClass As String
+        ''' <summary>The item's MIME text; its lines end in CRLF once read.</summary>
+        Public Property Mime As String
         Public Property Body As BodyData
         <XmlElement("FileAttachment")>
         Public Property Attachments As New List(Of AttachmentData)
@@ -125,8 +127,6 @@ Namespace Microsoft.Exchange.WebServices.Data
     Public Class MessageData
         Inherits ItemData
         <XmlAttribute()> Public Property IsRead As Boolean
-        ''' <summary>The message's MIME text; its lines end in CRLF once read.</summary>
-        Public Property Mime As String
 
         Friend Overrides Function CreateItem() As Item
             Return New EmailMessage()
