@@ -405,7 +405,7 @@ Public Class ExchangeWSMigrationStrategyWorker
 							End If
 
 							If (bResult And change.Item IsNot Nothing And oMigrator IsNot Nothing) Or change.ChangeType = Data.ChangeType.Delete Then
-								'If the change is a create or update then this is ok to action
+								'A create or update needs the item and its migrator; a delete carries neither
 								Select Case change.ChangeType
 									Case Data.ChangeType.Create
 
