@@ -38,7 +38,7 @@ Namespace Microsoft.Exchange.WebServices.Data
             HasPicture = Attachments.Exists(Function(a) CType(a, FileAttachment).IsContactPhoto)
             EmailAddresses = New EmailAddressDictionary()
             For Each entry As EmailAddressData In contact.EmailAddresses
-                EmailAddresses(entry.Key) = New EmailAddress() With {.Name = entry.Name, .Address = entry.Address, .RoutingType = "SMTP"}
+                EmailAddresses(entry.Key) = New EmailAddress() With {.Address = entry.Address}
             Next
             PhysicalAddresses = New PhysicalAddressDictionary()
             For Each entry As PhysicalAddressData In contact.PhysicalAddresses

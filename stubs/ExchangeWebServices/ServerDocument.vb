@@ -154,7 +154,6 @@ Namespace Microsoft.Exchange.WebServices.Data
 
     Public Class EmailAddressData
         <XmlAttribute()> Public Property Key As EmailAddressKey
-        <XmlAttribute()> Public Property Name As String
         <XmlAttribute()> Public Property Address As String
     End Class
 
