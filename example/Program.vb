@@ -1,5 +1,6 @@
 ' Does the host's part for one mailbox: lists the wizard, configures, validates and tests the
-' strategy, then runs its worker and prints the progress and the activity log.
+' strategy, clones it as the host does for each queued mailbox, then runs the clone's worker and
+' prints the progress and the activity log.
 Imports System.ComponentModel
 Imports System.IO
 Imports CylaTia
@@ -48,7 +49,7 @@ Module Program
         End If
 
         Dim operation As New MailboxMigrationOperation() With {.Postoffice = args(1), .Mailbox = args(2), .Username = args(3), .Password = args(4), .EmailAddress = args(5)}
-        Dim worker As MigrationStrategyWorker = strategy.GetExecutionWorker(operation)
+        Dim worker As MigrationStrategyWorker = strategy.Clone().GetExecutionWorker(operation)
         Dim logFile As String = MigrationStrategyWorker.GetMigrationFlagFileName(operation.Postoffice, operation.Mailbox)
         Dim logStart As Long = If(File.Exists(logFile), New FileInfo(logFile).Length, 0)
         Dim failure As Exception = Nothing

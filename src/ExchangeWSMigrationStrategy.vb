@@ -139,6 +139,7 @@ Public Class ExchangeWSMigrationStrategy
         targetStrategy.ServiceUrl = Me.ServiceUrl
         targetStrategy.ServiceUsername = Me.ServiceUsername
         targetStrategy.ServicePassword = Me.ServicePassword
+        targetStrategy.AcceptSelfSignedCertificate = Me.AcceptSelfSignedCertificate
 
     End Sub
 

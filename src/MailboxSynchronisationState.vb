@@ -109,6 +109,15 @@ Public Class MailboxSynchronisationState
 
     Public Sub UpdateFolder(ByVal ExchangeId As FolderId, ByVal CylaTiaId As String)
         If Folders.ContainsKey(ExchangeId) Then
+            Dim OldPrefix As String = Folders(ExchangeId).CylaTiaId & "/"
+            ' The folders under the renamed one move with it, so they take the new path prefix.
+            For Each oState As FolderSynchronisationState In FolderList
+                If oState.CylaTiaId.StartsWith(OldPrefix) Then
+                    FoldersByCylaTiaId.Remove(oState.CylaTiaId)
+                    oState.CylaTiaId = CylaTiaId & oState.CylaTiaId.Substring(OldPrefix.Length - 1)
+                    FoldersByCylaTiaId.Add(oState.CylaTiaId, oState)
+                End If
+            Next
             ' The old key is read from the folder state, so it must be removed before
             ' CylaTiaId is overwritten. An unknown ExchangeId is ignored.
             FoldersByCylaTiaId.Remove(Folders(ExchangeId).CylaTiaId)

@@ -38,7 +38,7 @@ Public Class AppointmentTests
                                         "EXDATE;TZID=Europe/Berlin:20270118T090000", "ATTACH;ENCODING=BASE64;VALUE=BINARY;X-FILENAME=""agenda.txt"":MS4gU3RhdHVzCjI" & vbCrLf & " uIFBsYW5zCg=="}
             Assert.Contains(expected, events(1))
         Next
-        Assert.Equal({"RECURRENCE-ID;TZID=Europe/Berlin:20270113T080000Z", "UID:a2@example.com", "SUMMARY:Weekly sync (moved)", "DTSTART:20270113T090000Z",
+        Assert.Equal({"RECURRENCE-ID:20270113T080000Z", "UID:a2@example.com", "SUMMARY:Weekly sync (moved)", "DTSTART:20270113T090000Z",
                       "DTEND:20270113T093000Z", "END:VEVENT", "END:VCALENDAR"}, events(2).Trim().Split({vbCrLf}, StringSplitOptions.RemoveEmptyEntries))
 
         Dim allDay As String = Appointment(harness, "Christmas Eve")

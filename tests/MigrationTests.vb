@@ -45,10 +45,11 @@ Public Class JobTests
         strategy.Version = ExchangeVersion.Exchange2013
         strategy.ServiceUsername = "migration"
         strategy.ServicePassword = "secret"
+        strategy.AcceptSelfSignedCertificate = False
         Dim copy As ExchangeWSMigrationStrategy = CType(strategy.Clone(), ExchangeWSMigrationStrategy)
         Assert.NotSame(strategy, copy)
-        Assert.Equal(New Object() {ExchangeVersion.Exchange2013, False, strategy.ServiceUrl, "migration", "secret"},
-                     New Object() {copy.Version, copy.AutodiscoverUrl, copy.ServiceUrl, copy.ServiceUsername, copy.ServicePassword})
+        Assert.Equal(New Object() {ExchangeVersion.Exchange2013, False, strategy.ServiceUrl, "migration", "secret", False},
+                     New Object() {copy.Version, copy.AutodiscoverUrl, copy.ServiceUrl, copy.ServiceUsername, copy.ServicePassword, copy.AcceptSelfSignedCertificate})
     End Sub
 
     <Fact>
@@ -117,8 +118,7 @@ Public Class JobTests
         harness.Migrate("alice", "alice-pw")
         Dim firstRunFiles As String() = Directory.GetFiles(harness.Folder(""), "*.MAI", SearchOption.AllDirectories)
 
-        harness.Element("Folder", "alice-inbox").Add(New XElement("Message", New XAttribute("Id", "alice-m4"), New XAttribute("ItemClass", "IPM.Note"),
-                                                              New XElement("Mime", "Subject: New" & vbCrLf & vbCrLf & "Body" & vbCrLf)))
+        harness.Element("Folder", "alice-inbox").Add(NewMessage("alice-m4", "New"))
         harness.Element("Folder", "alice-projects").SetAttributeValue("DisplayName", "Archive")
         harness.SaveDocument()
         Dim log As String = harness.Migrate("alice", "alice-pw")
@@ -131,6 +131,30 @@ Public Class JobTests
         Assert.Single(added)
         Assert.Contains("Subject: New", File.ReadAllText(Path.Combine(harness.Folder("Inbox"), added(0))))
         Assert.Equal(3, harness.Messages("Inbox").Length)
+    End Sub
+
+    Private Shared Function NewMessage(ByVal Id As String, ByVal Subject As String) As XElement
+        Return New XElement("Message", New XAttribute("Id", Id), New XAttribute("ItemClass", "IPM.Note"),
+                            New XElement("Mime", "Subject: " & Subject & vbCrLf & vbCrLf & "Body" & vbCrLf))
+    End Function
+
+    <Fact>
+    Public Sub ARenamedFoldersSubfolderMovesWithItAndTakesTheNextMessage()
+        Dim harness As New Harness()
+        harness.Element("Folder", "alice-projects").Add(New XElement("Folder", New XAttribute("Id", "alice-2026"), New XAttribute("DisplayName", "2026"),
+                                                                     New XAttribute("FolderClass", "IPF.Note"), NewMessage("alice-m5", "Q1")))
+        harness.SaveDocument()
+        harness.Migrate("alice", "alice-pw")
+
+        harness.Element("Folder", "alice-projects").SetAttributeValue("DisplayName", "Archive")
+        harness.Element("Folder", "alice-2026").Add(NewMessage("alice-m6", "Q2"))
+        harness.SaveDocument()
+        harness.Migrate("alice", "alice-pw")
+
+        Assert.False(Directory.Exists(harness.Folder("Inbox/Projects")))
+        Dim moved As String() = harness.Messages("Inbox/Archive/2026").Select(AddressOf File.ReadAllText).ToArray()
+        Assert.Equal(2, moved.Length)
+        Assert.Contains(moved, Function(text) text.Contains("Subject: Q2"))
     End Sub
 
     <Fact>
