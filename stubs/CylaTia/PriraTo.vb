@@ -144,7 +144,7 @@ Namespace PriraTo.DAVLIB
         Public Sub SetValue(ByVal name As String, ByVal value As String, ByVal parameters As String, ByVal flag1 As Boolean, ByVal flag2 As Boolean)
             Dim index As Integer = _Names.FindIndex(Function(n) n = name OrElse n.StartsWith(name & ";"))
             ' RFC 5545 3.2.19: a UTC date-time (ending in Z) takes no TZID parameter.
-            If value IsNot Nothing AndAlso value.EndsWith("Z") AndAlso parameters IsNot Nothing Then parameters = System.Text.RegularExpressions.Regex.Replace(parameters, "(^|;)TZID=[^;]*", "").TrimStart(";"c)
+            If value Like "*Z" AndAlso parameters Like "TZID=*" Then parameters = ""
             Dim fullName As String = If(String.IsNullOrEmpty(parameters), name, name & ";" & parameters)
             If index < 0 Then
                 AddValue(fullName, value)
