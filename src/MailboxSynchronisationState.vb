@@ -111,8 +111,10 @@ Public Class MailboxSynchronisationState
         If Folders.ContainsKey(ExchangeId) Then
             Dim OldPrefix As String = Folders(ExchangeId).CylaTiaId & "/"
             ' The folders under the renamed one move with it, so they take the new path prefix.
+            ' Its item list and theirs are read under the old path first, so Save writes them under the new one.
             For Each oState As FolderSynchronisationState In FolderList
                 If oState.CylaTiaId.StartsWith(OldPrefix) Then
+                    oState.SetItems(oState.ItemList)
                     FoldersByCylaTiaId.Remove(oState.CylaTiaId)
                     oState.CylaTiaId = CylaTiaId & oState.CylaTiaId.Substring(OldPrefix.Length - 1)
                     FoldersByCylaTiaId.Add(oState.CylaTiaId, oState)
@@ -121,6 +123,7 @@ Public Class MailboxSynchronisationState
             ' The old key is read from the folder state, so it must be removed before
             ' CylaTiaId is overwritten. An unknown ExchangeId is ignored.
             FoldersByCylaTiaId.Remove(Folders(ExchangeId).CylaTiaId)
+            Folders(ExchangeId).SetItems(Folders(ExchangeId).ItemList)
             FoldersByCylaTiaId.Add(CylaTiaId, Folders(ExchangeId))
             Folders(ExchangeId).CylaTiaId = CylaTiaId
             Folders(ExchangeId).Mailbox = Mailbox

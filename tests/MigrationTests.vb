@@ -155,6 +155,15 @@ Public Class JobTests
         Dim moved As String() = harness.Messages("Inbox/Archive/2026").Select(AddressOf File.ReadAllText).ToArray()
         Assert.Equal(2, moved.Length)
         Assert.Contains(moved, Function(text) text.Contains("Subject: Q2"))
+
+        ' The messages migrated before the rename, in the renamed folder and in its subfolder, are deleted at the source.
+        harness.Element("Message", "alice-m3").Remove()
+        harness.Element("Message", "alice-m5").Remove()
+        harness.SaveDocument()
+        harness.Migrate("alice", "alice-pw")
+
+        Assert.Empty(harness.Messages("Inbox/Archive"))
+        Assert.Equal("Subject: Q2", File.ReadAllLines(harness.Messages("Inbox/Archive/2026").Single())(0))
     End Sub
 
     <Fact>
