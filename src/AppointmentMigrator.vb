@@ -254,7 +254,7 @@ Public Class AppointmentMigrator
                         Else
 
                             'Convert the exchange start to local UTC (Exchange assumes all times in system timezone to be UTC converted date is stored in db)
-                            If CalItemType.IsAllDayEvent Then
+                            If modifiedItemType.IsAllDayEvent Then
                                 'Time portion for all day events will be 00:00:00 with the Occurrence time time as these need to match for the value to be read, the
                                 'dates are used
                                 ExceptionDate = AppoiontmentBiasInfo.ToLocalTime(modifiedItemType.End, tzInfo.StartTime.Bias)
@@ -306,8 +306,9 @@ Public Class AppointmentMigrator
                 ' The loop variable is typed FileAttachmentType. This cast holds because
                 ' GetAppointmentProperties adds only FileAttachmentType entries.
                 For Each attachmentDetails As FileAttachmentType In CalItemType.Attachments
+                    FileNameAttachment = ContentTransferAttachment
                     If Not String.IsNullOrEmpty(attachmentDetails.Name) Then
-                        FileNameAttachment = ContentTransferAttachment & ";X-FILENAME=" & Chr(34) & TransferEncoding.EncodeMIMEHeader(attachmentDetails.Name, "UTF-8", False, False) & Chr(34)
+                        FileNameAttachment &= ";X-FILENAME=" & Chr(34) & TransferEncoding.EncodeMIMEHeader(attachmentDetails.Name, "UTF-8", False, False) & Chr(34)
                     End If
                     cal.Master.AddValue("ATTACH" & FileNameAttachment, Convert.ToBase64String(attachmentDetails.Content))
                 Next
@@ -853,7 +854,7 @@ Public Class AppointmentMigrator
         PTText = PTText & ts.TimeOfDay.Minute & "M"
 
         'Appends such that it ends with a '.0S'
-        PTText = PTText & ts.TimeOfDay.Second.ToString("0.0") & "S"
+        PTText = PTText & ts.TimeOfDay.Second.ToString("0.0", System.Globalization.CultureInfo.InvariantCulture) & "S"
         Return PTText
     End Function
 
@@ -925,7 +926,7 @@ Public Class AppointmentMigrator
                             .TimeOffset = FormatOffsetTextFromTransition(sysAdj.DaylightTransitionStart),
                             .Month = sysAdj.DaylightTransitionStart.Month,
                             .DayOfWeek = sysAdj.DaylightTransitionStart.DayOfWeek.ToString,
-                            .Occurrence = sysAdj.DaylightTransitionStart.Week
+                            .Occurrence = If(sysAdj.DaylightTransitionStart.Week = 5, -1, sysAdj.DaylightTransitionStart.Week)
                         }
                         meTransitionList.Add(meRDayTransition)
 
@@ -941,7 +942,7 @@ Public Class AppointmentMigrator
                             .TimeOffset = FormatOffsetTextFromTransition(sysAdj.DaylightTransitionEnd),
                             .Month = sysAdj.DaylightTransitionEnd.Month,
                             .DayOfWeek = sysAdj.DaylightTransitionEnd.DayOfWeek.ToString,
-                            .Occurrence = sysAdj.DaylightTransitionEnd.Week
+                            .Occurrence = If(sysAdj.DaylightTransitionEnd.Week = 5, -1, sysAdj.DaylightTransitionEnd.Week)
                         }
                         meTransitionList.Add(meRDayTransition)
                     End If
@@ -1014,15 +1015,15 @@ Public Class AppointmentMigrator
     End Function
 
     ''' <summary>
-    ''' Picks the range type from the server recurrence in a fixed order. No end date gives an
-    ''' open range. Otherwise a non-null occurrence count of 0 gives an end-date range, and a
+    ''' Picks the range type from the server recurrence in a fixed order. No end date and no count
+    ''' give an open range. Otherwise a non-null occurrence count of 0 gives an end-date range, and a
     ''' nonzero count gives a numbered range. A null count gives an end date shifted by the zone
     ''' bias.
     ''' </summary>
     Shared Function SetRecurrenceEndCriteria(ByVal Appointment As Microsoft.Exchange.WebServices.Data.Appointment, ByRef range As RecurrenceRangeBaseType, ByRef CalItem As CalendarItemType) As Boolean
         Dim DefaultReminderTime As Integer = 0
 
-        If Appointment.Recurrence.EndDate Is Nothing Then
+        If Appointment.Recurrence.EndDate Is Nothing And Appointment.Recurrence.NumberOfOccurrences Is Nothing Then
             Dim NoEndRecur As New NoEndRecurrenceRangeType()
 
             range = NoEndRecur

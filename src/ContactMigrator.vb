@@ -122,6 +122,7 @@ Public Class ContactMigrator
         oContactProperties.MiddleName = Contact.MiddleName
         oContactProperties.Surname = Contact.Surname
         oContactProperties.Nickname = Contact.NickName
+        oContactProperties.CompleteName = New CompleteNameType() With {.Title = Contact.CompleteName.Title}
         ' Email Addresses
         Dim oEmailAddresses As New List(Of EmailAddressDictionaryEntryType)
         Dim oExchangeAddress As EmailAddressDictionaryEntryType
@@ -283,8 +284,8 @@ Public Class ContactMigrator
             If Contact.HasPicture AndAlso Contact.Attachments Is Nothing = False Then
                 Dim oFileAttachment As FileAttachment
                 For iFileCount As Integer = 0 To Contact.Attachments.Count - 1
-                    oFileAttachment = CType(Contact.Attachments(iFileCount), FileAttachment)
-                    If oFileAttachment.IsContactPhoto Then
+                    oFileAttachment = TryCast(Contact.Attachments(iFileCount), FileAttachment)
+                    If oFileAttachment IsNot Nothing AndAlso oFileAttachment.IsContactPhoto Then
                         Dim oMemoryStream As New System.IO.MemoryStream
                         ' Load writes the attachment into the stream and leaves its position at
                         ' the end. The Seek below must therefore come before Read, or the buffer

@@ -29,7 +29,7 @@ Public Class EmailMessageMigrator
         Dim messageMime As String = String.Empty
         Try
             If email.MimeContent IsNot Nothing Then
-                messageMime = System.Text.Encoding.UTF8.GetString(email.MimeContent.Content)
+                messageMime = System.Text.Encoding.GetEncoding(28591).GetString(email.MimeContent.Content)
             End If
         Catch ex As Exception
             messageMime = String.Empty
@@ -40,17 +40,18 @@ Public Class EmailMessageMigrator
         If String.IsNullOrEmpty(messageMime) Then
             Try
                 If email.MimeContent IsNot Nothing Then
-                    messageMime = System.Text.Encoding.UTF8.GetString(email.MimeContent.Content)
+                    messageMime = System.Text.Encoding.GetEncoding(28591).GetString(email.MimeContent.Content)
                 End If
             Catch ex As Exception
                 messageMime = String.Empty
             End Try
         End If
+        If String.IsNullOrEmpty(messageMime) Then Throw New InvalidOperationException("The message's MIME content could not be loaded.")
 
         If (email.IsRead) Then
-            System.IO.File.WriteAllText(messageFile.FullName, AppendHeaderToMIME(messageMime, "X-Read", "1"))
+            System.IO.File.WriteAllText(messageFile.FullName, AppendHeaderToMIME(messageMime, "X-Read", "1"), System.Text.Encoding.GetEncoding(28591))
         Else
-            System.IO.File.WriteAllText(messageFile.FullName, messageMime)
+            System.IO.File.WriteAllText(messageFile.FullName, messageMime, System.Text.Encoding.GetEncoding(28591))
         End If
 
     End Sub

@@ -59,7 +59,7 @@ Public Class ExchangeWSMigrationStrategy
     <Category("Advanced")>
     <Description("Controls whether to accept a self-signed security certificate.")>
     <DisplayName("Accept Self-Signed Certificate")>
-    Public Property AcceptSelfSignedCertificate As Boolean = True
+    Public Property AcceptSelfSignedCertificate As Boolean = False
 
 
     Public Overrides ReadOnly Property Executable As Boolean

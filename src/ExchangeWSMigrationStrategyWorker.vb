@@ -203,7 +203,7 @@ Public Class ExchangeWSMigrationStrategyWorker
 												End Try
 
 												CreateFolder(sCylaTiaId, change.Folder.FolderClass)
-												MailboxState.AddFolder(change.FolderId, sCylaTiaId, "")
+												MailboxState.AddFolder(change.FolderId, sCylaTiaId, change.Folder.FolderClass)
 
 											Case Data.ChangeType.Update
 
@@ -319,7 +319,7 @@ Public Class ExchangeWSMigrationStrategyWorker
 					sw.Reset()
 					sw.Start()
 
-					If (oSettings.AlwaysMigrateCalendar) Then
+					If (oSettings.AlwaysMigrateCalendar) AndAlso FolderState.FolderClass = "IPF.Appointment" AndAlso itemchangeCollection Is Nothing Then
 						FolderState.SetItems(New List(Of ItemSynchronisationState))
 					End If
 
@@ -335,7 +335,7 @@ Public Class ExchangeWSMigrationStrategyWorker
 						End If
 
 						WriteActivity(wActivity, "Error code: " & exServiceResponseCode.ErrorCode)
-
+						Throw
 					End Try
 
 					' Process Function
@@ -346,7 +346,7 @@ Public Class ExchangeWSMigrationStrategyWorker
 
 							If change.Item IsNot Nothing Then
 
-								oMigrator = GetMigrator(change.Item, FolderState.CylaTiaId)
+								oMigrator = GetMigrator(change.Item, FolderState.CylaTiaId, oSettings)
 								If oMigrator Is Nothing Then
 									WriteActivity(wActivity, "Item does not have a migration option for " & change.Item.ItemClass)
 
@@ -490,22 +490,23 @@ Public Class ExchangeWSMigrationStrategyWorker
 	End Sub
 
 	Private Function GetMigrator(ByVal Item As Data.Item, _
-								 ByVal CylaTiaFolderId As String) As ItemMigrator
+								 ByVal CylaTiaFolderId As String, _
+								 ByVal oSettings As ExchangeWSSettings) As ItemMigrator
 
 		Dim migrator As ItemMigrator = Nothing
 
 		' Find the appropriate migrator
-		If Item.ItemClass.Contains("IPM.Note") _
+		If (Item.ItemClass.Contains("IPM.Note") _
 			Or Item.ItemClass.Contains("IPM.Schedule") _
-			Or Item.ItemClass.Contains("IPM.Notification") Then
+			Or Item.ItemClass.Contains("IPM.Notification")) And oSettings.MigrateEmails = 1 Then
 			' Email item
 			migrator = New EmailMessageMigrator()
 
-		ElseIf Item.ItemClass = "IPM.Contact" Then
+		ElseIf Item.ItemClass = "IPM.Contact" And oSettings.MigrateContacts = 1 Then
 			' Contact item
 			migrator = New ContactMigrator()
 
-		ElseIf Item.ItemClass = "IPM.Appointment" Then
+		ElseIf Item.ItemClass = "IPM.Appointment" And oSettings.MigrateCalendars = 1 Then
 			' Appointment item
 			migrator = New AppointmentMigrator()
 		End If
@@ -586,6 +587,7 @@ Public Class ExchangeWSMigrationStrategyWorker
 		End If
 
 		If SslPolicyErrors = Net.Security.SslPolicyErrors.None Then Return True
+		If SslPolicyErrors And Net.Security.SslPolicyErrors.RemoteCertificateNameMismatch Then Return False
 
 		If SslPolicyErrors And (Not Net.Security.SslPolicyErrors.None) Then
 			If Not Chain Is Nothing AndAlso Not Chain.ChainStatus Is Nothing Then

@@ -227,7 +227,7 @@ Public Class MailboxSynchronisationState
             If fState.IsPopulated Then
                 ' Save this folders state to delayed item state
                 fState.SetInlineItemSerialisation(True)
-                SaveFolderItemsStateFile(fState)
+                If Not SaveFolderItemsStateFile(fState) Then Throw New IOException("The item index of " & fState.CylaTiaId & " could not be written.")
                 ' The flag is off again before the mailbox file is written, so
                 ' ShouldSerializeItemList keeps item lists out of it.
                 fState.SetInlineItemSerialisation(False)

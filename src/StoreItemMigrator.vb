@@ -31,8 +31,8 @@ Public MustInherit Class StoreItemMigrator
     End Function
 
     Public Overrides Sub UpdateItem(ByVal Item As Item, ByVal PostofficeName As String, ByVal MailboxName As String, ByVal FolderRelativePath As String, ByVal CylaTiaId As String)
-        ' The item is not selected here. CylaTiaId is passed only to SetStoreItemProperties.
-        Dim oStoreObject As CylaTia.StoreItem = GetStoreItem(PostofficeName, MailboxName, FolderRelativePath, "")
+        ' The existing item is selected; if it is no longer in the store, nothing is written.
+        Dim oStoreObject As CylaTia.StoreItem = GetStoreItem(PostofficeName, MailboxName, FolderRelativePath, CylaTiaId)
         If oStoreObject IsNot Nothing Then
             SetStoreItemProperties(oStoreObject, CylaTiaId, Item)
             oStoreObject.Save(1)

@@ -71,8 +71,12 @@ Public Class AppointmentTests
         Assert.IsType(Of NoEndRecurrenceRangeType)(range)
         Assert.Equal(New Date(2027, 1, 4), range.StartDate)
 
-        series.Recurrence.EndDate = New Date(2027, 2, 3)
+        ' A count without an end date is numbered, not open.
         series.Recurrence.NumberOfOccurrences = 10
+        AppointmentMigrator.SetRecurrenceEndCriteria(series, range, item)
+        Assert.Equal(10, CType(range, NumberedRecurrenceRangeType).NumberOfOccurrences)
+
+        series.Recurrence.EndDate = New Date(2027, 2, 3)
         AppointmentMigrator.SetRecurrenceEndCriteria(series, range, item)
         Assert.Equal(10, CType(range, NumberedRecurrenceRangeType).NumberOfOccurrences)
 
@@ -109,7 +113,13 @@ Public Class AppointmentTests
         Assert.Empty(zone.TransitionsGroups.Single().Items)
 
         Dim transition As TimeZoneInfo.TransitionTime = TimeZoneInfo.TransitionTime.CreateFixedDateRule(New Date(1, 1, 1, 2, 30, 15), 4, 1)
-        Assert.Equal("PT2H30M15.0S", AppointmentMigrator.FormatOffsetTextFromTransition(transition))
+        Dim culture As Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE")
+        Try
+            Assert.Equal("PT2H30M15.0S", AppointmentMigrator.FormatOffsetTextFromTransition(transition))
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = culture
+        End Try
     End Sub
 
 End Class

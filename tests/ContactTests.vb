@@ -22,7 +22,7 @@ Public Class ContactTests
         Dim joerg As String = Contacts(harness).Single(Function(text) text.Contains("PR_NICKNAME: Jo"))
         Dim desk As String = Contacts(harness).Single(Function(text) text.Contains("PR_DISPLAY_NAME: Front Desk"))
         For Each expected As String In {"PR_DISPLAY_NAME: " & Encoded("Jörg Müller"), "PR_GIVEN_NAME: " & Encoded("Jörg"), "PR_SURNAME: " & Encoded("Müller"),
-                                        "PR_MIDDLE_NAME: Karl", "PR_SENSITIVITY: Personal", "PR_COMPANY_NAME: Acme", "PR_DEPARTMENT_NAME: Sales",
+                                        "PR_MIDDLE_NAME: Karl", "PR_DISPLAY_NAME_PREFIX: Dr.", "PR_SENSITIVITY: Personal", "PR_COMPANY_NAME: Acme", "PR_DEPARTMENT_NAME: Sales",
                                         "PR_NOTE_UNICODE: Met at the trade fair.", "PR_ASSISTANT: Eva Schulz", "PR_BUSINESS_HOME_PAGE: https://acme.example.com",
                                         "PR_EMAIL1_ADDRESS: joerg.mueller@acme.example.com", "PR_EMAIL3_ADDRESS: jo@example.org",
                                         "PR_BUSINESS_TELEPHONE_NUMBER: +49 89 1234567", "PR_HOME_TELEPHONE_NUMBER: +49 8161 98765",

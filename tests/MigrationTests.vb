@@ -30,7 +30,7 @@ Public Class JobTests
         Dim strategy As ExchangeWSMigrationStrategy = Harness.NewStrategy()
         Assert.Equal(ExchangeVersion.Exchange2010_SP2, strategy.Version)
         Assert.False(strategy.AutodiscoverUrl)
-        Assert.True(strategy.AcceptSelfSignedCertificate)
+        Assert.False(strategy.AcceptSelfSignedCertificate)
         Assert.True(strategy.Executable AndAlso strategy.CanTestConfiguration)
 
         Dim message As String = Nothing
@@ -45,10 +45,10 @@ Public Class JobTests
         strategy.Version = ExchangeVersion.Exchange2013
         strategy.ServiceUsername = "migration"
         strategy.ServicePassword = "secret"
-        strategy.AcceptSelfSignedCertificate = False
+        strategy.AcceptSelfSignedCertificate = True
         Dim copy As ExchangeWSMigrationStrategy = CType(strategy.Clone(), ExchangeWSMigrationStrategy)
         Assert.NotSame(strategy, copy)
-        Assert.Equal(New Object() {ExchangeVersion.Exchange2013, False, strategy.ServiceUrl, "migration", "secret", False},
+        Assert.Equal(New Object() {ExchangeVersion.Exchange2013, False, strategy.ServiceUrl, "migration", "secret", True},
                      New Object() {copy.Version, copy.AutodiscoverUrl, copy.ServiceUrl, copy.ServiceUsername, copy.ServicePassword, copy.AcceptSelfSignedCertificate})
     End Sub
 
@@ -110,6 +110,36 @@ Public Class JobTests
         Dim log As String = harness.Migrate("bob", "not-used", "bob", "migration", "migration-pw")
         Assert.Contains("Impersonation using service account migration", log)
         Assert.Single(harness.Messages("Inbox", "bob"))
+
+        ' Once the service account may no longer impersonate, the folder's item sync ends the run with the server's error.
+        harness.Document.Descendants("Account").Single(Function(a) CStr(a.Attribute("Username")) = "migration").SetAttributeValue("CanImpersonate", "false")
+        harness.SaveDocument()
+        Assert.IsType(Of ServiceResponseException)(Record.Exception(Sub() harness.Migrate("bob", "not-used", "bob", "migration", "migration-pw")))
+    End Sub
+
+    <Fact>
+    Public Sub AMessageKeepsItsEightBitBytesAndOneWithoutMimeIsNotWritten()
+        Dim harness As New Harness()
+        Dim latin As New XElement("Message", New XAttribute("Id", "alice-m7"), New XAttribute("ItemClass", "IPM.Note"), New XAttribute("MimeCharset", "ISO-8859-1"),
+                                  New XElement("Mime", "Subject: Greetings" & vbCrLf & vbCrLf & "Grüße" & vbCrLf))
+        harness.Element("Folder", "alice-drafts").Add(latin, New XElement("Message", New XAttribute("Id", "alice-m8"), New XAttribute("ItemClass", "IPM.Note")))
+        harness.SaveDocument()
+        Dim log As String = harness.Migrate("alice", "alice-pw")
+
+        Assert.Equal(Text.Encoding.GetEncoding(28591).GetBytes("Subject: Greetings" & vbCrLf & vbCrLf & "Grüße" & vbCrLf), File.ReadAllBytes(harness.Messages("Entw&APw-rfe").Single()))
+        Assert.Contains("Failed to import item. Error: The message's MIME content could not be loaded.", log)
+    End Sub
+
+    <Fact>
+    Public Sub AFolderIndexThatCannotBeWrittenLeavesTheFolderToTheNextRun()
+        Dim harness As New Harness()
+        Dim index As String = Path.Combine(harness.DataDirectory, "Migration", "EWS", "alice@main", "Inbox", "index.xml")
+        Directory.CreateDirectory(index)
+        Assert.IsType(Of IOException)(Record.Exception(Sub() harness.Migrate("alice", "alice-pw")))
+
+        Directory.Delete(index)
+        harness.Migrate("alice", "alice-pw")
+        Assert.Equal(2, Text.RegularExpressions.Regex.Matches(File.ReadAllText(index), "<CylaTiaId>").Count)
     End Sub
 
     <Fact>
@@ -196,11 +226,37 @@ Public Class JobTests
     End Sub
 
     <Fact>
+    Public Sub TheRegistrySwitchesOffTheMigrationOfEMails()
+        Dim harness As New Harness()
+        File.WriteAllText(Path.Combine(harness.DataDirectory, "registry.txt"), "Services\Migration\EWS Migrate MAI=0" & vbLf)
+        Dim log As String = harness.Migrate("alice", "alice-pw")
+        Assert.Empty(harness.Messages("Inbox"))
+        Assert.Contains("Item does not have a migration option for IPM.Note", log)
+        Assert.Equal(2, Directory.GetFiles(harness.Folder("Contacts"), "*.VCF").Length)
+        Assert.Equal(4, Directory.GetFiles(harness.Folder("Calendar"), "*.CAL").Length)
+    End Sub
+
+    <Fact>
+    Public Sub ForceCalClearsOnlyTheCalendarsIndexAndOnlyOnItsFirstPage()
+        Dim harness As New Harness()
+        File.WriteAllText(Path.Combine(harness.DataDirectory, "registry.txt"), "Services\Migration\EWS Force CAL=1" & vbLf)
+        harness.Migrate("alice", "alice-pw", ResultSetLimit:=1)
+        Dim index As String = Path.Combine(harness.DataDirectory, "Migration", "EWS", "alice@main", "Calendar", "index.xml")
+        Assert.Equal(4, Text.RegularExpressions.Regex.Matches(File.ReadAllText(index), "<CylaTiaId>").Count)
+
+        harness.Element("Message", "alice-m2").Remove()
+        harness.SaveDocument()
+        harness.Migrate("alice", "alice-pw")
+        Assert.Single(harness.Messages("Inbox"))
+    End Sub
+
+    <Fact>
     Public Sub CertificateValidationAcceptsSelfSignedAndRefusesOtherChainErrorsUnlessBypassed()
         Dim harness As New Harness()
         Dim errors As SslPolicyErrors = SslPolicyErrors.RemoteCertificateChainErrors
         Assert.True(ExchangeWSMigrationStrategyWorker.ValidateCertificate(Nothing, Harness.IssuedByUnknownCA, Nothing, SslPolicyErrors.None))
         Assert.True(ExchangeWSMigrationStrategyWorker.ValidateCertificate(Nothing, Harness.SelfSigned, Harness.BuiltChain(Harness.SelfSigned), errors))
+        Assert.False(ExchangeWSMigrationStrategyWorker.ValidateCertificate(Nothing, Harness.SelfSigned, Harness.BuiltChain(Harness.SelfSigned), errors Or SslPolicyErrors.RemoteCertificateNameMismatch))
         Assert.False(ExchangeWSMigrationStrategyWorker.ValidateCertificate(Nothing, Harness.IssuedByUnknownCA, Harness.BuiltChain(Harness.IssuedByUnknownCA), errors))
 
         File.WriteAllText(Path.Combine(harness.DataDirectory, "registry.txt"), "Migration\ExchangeWS\Bypass Certificate Validation=1" & vbLf)

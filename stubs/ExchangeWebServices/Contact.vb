@@ -10,6 +10,7 @@ Namespace Microsoft.Exchange.WebServices.Data
         Public Property MiddleName As String
         Public Property Surname As String
         Public Property NickName As String
+        Public Property CompleteName As New CompleteName
         Public Property CompanyName As String
         Public Property Department As String
         Public Property AssistantName As String
@@ -29,6 +30,7 @@ Namespace Microsoft.Exchange.WebServices.Data
             MiddleName = contact.MiddleName
             Surname = contact.Surname
             NickName = contact.NickName
+            CompleteName = New CompleteName() With {.Title = contact.Title}
             CompanyName = contact.CompanyName
             Department = contact.Department
             AssistantName = contact.AssistantName
@@ -53,6 +55,10 @@ Namespace Microsoft.Exchange.WebServices.Data
                 ImAddresses(entry.Key) = entry.Text
             Next
         End Sub
+    End Class
+
+    Public Class CompleteName
+        Public Property Title As String
     End Class
 
     Public Enum Sensitivity

@@ -158,7 +158,7 @@ Namespace Microsoft.Exchange.WebServices.Data
             If data.Mime IsNot Nothing Then
                 ' MIME lines end in CRLF; the XML reader has folded them to LF.
                 Dim mime As String = data.Mime.TrimStart(ChrW(13), ChrW(10)).Replace(vbCrLf, vbLf).Replace(vbLf, vbCrLf)
-                MimeContent = New MimeContent() With {.CharacterSet = "UTF-8", .Content = Encoding.UTF8.GetBytes(mime)}
+                MimeContent = New MimeContent() With {.CharacterSet = data.MimeCharset, .Content = Encoding.GetEncoding(data.MimeCharset).GetBytes(mime)}
                 Size = MimeContent.Content.Length
             End If
             If data.Body IsNot Nothing Then Body = New MessageBody() With {.BodyType = data.Body.BodyType, .Text = data.Body.Text}

@@ -103,6 +103,8 @@ Namespace Microsoft.Exchange.WebServices.Data
         <XmlAttribute()> Public Property ItemClass As String
         ''' <summary>The item's MIME text; its lines end in CRLF once read.</summary>
         Public Property Mime As String
+        ''' <summary>The character set the server holds the MIME text in; UTF-8 when not given.</summary>
+        <XmlAttribute()> Public Property MimeCharset As String = "UTF-8"
         Public Property Body As BodyData
         <XmlElement("FileAttachment")>
         Public Property Attachments As New List(Of AttachmentData)
@@ -173,6 +175,7 @@ Namespace Microsoft.Exchange.WebServices.Data
         <XmlAttribute()> Public Property MiddleName As String
         <XmlAttribute()> Public Property Surname As String
         <XmlAttribute()> Public Property NickName As String
+        <XmlAttribute()> Public Property Title As String
         <XmlAttribute()> Public Property CompanyName As String
         <XmlAttribute()> Public Property Department As String
         <XmlAttribute()> Public Property AssistantName As String
