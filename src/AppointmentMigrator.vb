@@ -15,10 +15,7 @@ Public Class AppointmentMigrator
     Inherits StoreItemMigrator
 
     Protected Overrides Sub SetStoreItemProperties(ByVal StoreItem As CylaTia.StoreItem, ByVal CylaTiaId As String, ByVal ServerItem As Microsoft.Exchange.WebServices.Data.Item)
-        ' The new instance is replaced at once by the result of GetAppointmentProperties.
-        Dim CalItemType As New CylaTia.Protocols.EWS.CalendarItemType()
-
-        CalItemType = GetAppointmentProperties(ServerItem)
+        Dim CalItemType As CylaTia.Protocols.EWS.CalendarItemType = GetAppointmentProperties(ServerItem)
 
         'Perform initial setup of meeting details
         StoreItem.SetProperty(CylaTiaId, "ME_ITEM_ID", CylaTiaId, -1)
@@ -308,7 +305,7 @@ Public Class AppointmentMigrator
                 For Each attachmentDetails As FileAttachmentType In CalItemType.Attachments
                     FileNameAttachment = ContentTransferAttachment
                     If Not String.IsNullOrEmpty(attachmentDetails.Name) Then
-                        FileNameAttachment &= ";X-FILENAME=" & Chr(34) & TransferEncoding.EncodeMIMEHeader(attachmentDetails.Name, "UTF-8", False, False) & Chr(34)
+                        FileNameAttachment &= ";X-FILENAME=" & ControlChars.Quote & TransferEncoding.EncodeMIMEHeader(attachmentDetails.Name, "UTF-8", False, False) & ControlChars.Quote
                     End If
                     cal.Master.AddValue("ATTACH" & FileNameAttachment, Convert.ToBase64String(attachmentDetails.Content))
                 Next
@@ -428,23 +425,6 @@ Public Class AppointmentMigrator
             GetAppointmentProperties.LastOccurrence = LastOccurrence
         End If
 
-        Dim calenEntryType As Integer
-        Select Case Appointment.AppointmentType
-            Case AppointmentType.Single
-                calenEntryType = CalendarItemTypeType.APPOINTMENT
-
-            Case AppointmentType.RecurringMaster
-                calenEntryType = CalendarItemTypeType.RECURRINGMASTER
-
-            Case AppointmentType.Occurrence
-                calenEntryType = CalendarItemTypeType.OCCURRENCE
-
-            Case AppointmentType.Exception
-                calenEntryType = CalendarItemTypeType.EXCEPTION
-
-        End Select
-
-
         If Appointment.OptionalAttendees.Count > 0 Then
             reqAttendees = New List(Of AttendeeType)
             For Each currentAttendee In Appointment.OptionalAttendees
@@ -491,7 +471,7 @@ Public Class AppointmentMigrator
                         transferAttendee.Mailbox.MailboxType = CType(currentAttendee.MailboxType, MailboxTypeType)
                     End If
                     If (currentAttendee.ResponseType) IsNot Nothing Then
-                        transferAttendee.ResponseType = CType(currentAttendee.ResponseType, MeetingResponseType)
+                        transferAttendee.ResponseType = currentAttendee.ResponseType
                         transferAttendee.ResponseTypeSpecified = (CInt(currentAttendee.ResponseType) <> 0)
                     Else
                         transferAttendee.ResponseTypeSpecified = False
@@ -519,7 +499,6 @@ Public Class AppointmentMigrator
             'No reminder set
         End Try
 
-        GetAppointmentProperties.LastModifiedTime = Appointment.LastModifiedTime
         GetAppointmentProperties.MyResponseType = Appointment.MyResponseType
         GetAppointmentProperties.MyResponseTypeSpecified = True
 
@@ -533,9 +512,7 @@ Public Class AppointmentMigrator
             If GetAppointmentProperties.IsRecurring = True Or GetAppointmentProperties.CalendarItemType1 = CalendarItemTypeType.RECURRINGMASTER Then
                 If Appointment.Recurrence.GetType Is GetType(Microsoft.Exchange.WebServices.Data.Recurrence.DailyPattern) Then
                     Dim dailyPattern As New DailyRecurrencePatternType
-                    Dim recDailyProperty As New Recurrence.DailyPattern
-
-                    recDailyProperty = DirectCast(Appointment.Recurrence, Recurrence.DailyPattern)
+                    Dim recDailyProperty As Recurrence.DailyPattern = DirectCast(Appointment.Recurrence, Recurrence.DailyPattern)
                     dailyPattern.Interval = recDailyProperty.Interval
 
                     apntRecurrence.Item = dailyPattern
@@ -545,9 +522,7 @@ Public Class AppointmentMigrator
 
                 ElseIf Appointment.Recurrence.GetType Is GetType(Microsoft.Exchange.WebServices.Data.Recurrence.WeeklyPattern) Then
                     Dim weeklyPattern As New WeeklyRecurrencePatternType
-                    Dim recWeeklyProperty As New Recurrence.WeeklyPattern
-
-                    recWeeklyProperty = DirectCast(Appointment.Recurrence, Recurrence.WeeklyPattern)
+                    Dim recWeeklyProperty As Recurrence.WeeklyPattern = DirectCast(Appointment.Recurrence, Recurrence.WeeklyPattern)
                     weeklyPattern.Interval = recWeeklyProperty.Interval
 
                     DayOfWeekList = ""
@@ -570,9 +545,7 @@ Public Class AppointmentMigrator
 
                 ElseIf Appointment.Recurrence.GetType Is GetType(Microsoft.Exchange.WebServices.Data.Recurrence.MonthlyPattern) Then
                     Dim monthlyPattern As New AbsoluteMonthlyRecurrencePatternType()
-                    Dim recMonthlyProperty As New Recurrence.MonthlyPattern
-
-                    recMonthlyProperty = DirectCast(Appointment.Recurrence, Recurrence.MonthlyPattern)
+                    Dim recMonthlyProperty As Recurrence.MonthlyPattern = DirectCast(Appointment.Recurrence, Recurrence.MonthlyPattern)
                     monthlyPattern.DayOfMonth = recMonthlyProperty.DayOfMonth
                     monthlyPattern.Interval = recMonthlyProperty.Interval
 
@@ -581,9 +554,7 @@ Public Class AppointmentMigrator
 
                 ElseIf Appointment.Recurrence.GetType Is GetType(Microsoft.Exchange.WebServices.Data.Recurrence.RelativeMonthlyPattern) Then
                     Dim relMonthlyPattern As New RelativeMonthlyRecurrencePatternType
-                    Dim recRelMonthlyProperty As New Recurrence.RelativeMonthlyPattern
-
-                    recRelMonthlyProperty = DirectCast(Appointment.Recurrence, Recurrence.RelativeMonthlyPattern)
+                    Dim recRelMonthlyProperty As Recurrence.RelativeMonthlyPattern = DirectCast(Appointment.Recurrence, Recurrence.RelativeMonthlyPattern)
                     relMonthlyPattern.DayOfWeekIndex = recRelMonthlyProperty.DayOfTheWeekIndex
                     relMonthlyPattern.DaysOfWeek = recRelMonthlyProperty.DayOfTheWeek
                     relMonthlyPattern.Interval = recRelMonthlyProperty.Interval
@@ -594,9 +565,7 @@ Public Class AppointmentMigrator
 
                 ElseIf Appointment.Recurrence.GetType Is GetType(Microsoft.Exchange.WebServices.Data.Recurrence.YearlyPattern) Then
                     Dim absoluteYearlyPattern As New AbsoluteYearlyRecurrencePatternType
-                    Dim recYearlyProperty As New Recurrence.YearlyPattern
-
-                    recYearlyProperty = DirectCast(Appointment.Recurrence, Recurrence.YearlyPattern)
+                    Dim recYearlyProperty As Recurrence.YearlyPattern = DirectCast(Appointment.Recurrence, Recurrence.YearlyPattern)
                     absoluteYearlyPattern.DayOfMonth = recYearlyProperty.DayOfMonth
                     ' Month is shifted down by one, so January (1) becomes 0 in the target
                     ' pattern.
@@ -608,9 +577,7 @@ Public Class AppointmentMigrator
 
                 ElseIf Appointment.Recurrence.GetType Is GetType(Microsoft.Exchange.WebServices.Data.Recurrence.RelativeYearlyPattern) Then
                     Dim relYearlyPattern As New RelativeYearlyRecurrencePatternType
-                    Dim recRelYearlyProperty As New Recurrence.RelativeYearlyPattern
-
-                    recRelYearlyProperty = DirectCast(Appointment.Recurrence, Recurrence.RelativeYearlyPattern)
+                    Dim recRelYearlyProperty As Recurrence.RelativeYearlyPattern = DirectCast(Appointment.Recurrence, Recurrence.RelativeYearlyPattern)
                     ' Same one-down shift as the absolute yearly pattern: December (12)
                     ' becomes 11.
                     relYearlyPattern.Month = recRelYearlyProperty.Month - 1
@@ -742,7 +709,7 @@ Public Class AppointmentMigrator
                         DestAtt.Content = fileAtt.Content
                         DestAtt.Size = DestAtt.Content.Count()
 
-                        attList.Add(CType(DestAtt, AttachmentType))
+                        attList.Add(DestAtt)
                     End If
                 End If
             Next
@@ -764,11 +731,9 @@ Public Class AppointmentMigrator
     ''' applies, one transition group "0" and a single transition into that group.
     ''' </summary>
     Function PopulateTimezoneFromID(ByRef timeZone As TimeZoneDefinitionType, ByVal sTimezoneID As String, ByVal sTimeZoneDisplayName As String) As Boolean
-        Dim tzInfo As InteropTimeZoneInfo = EWSItemCalendar.TimeZones.GetTimeZone(sTimezoneID)
+        Dim sysTimeZone As InteropTimeZoneInfo = EWSItemCalendar.TimeZones.GetTimeZone(sTimezoneID)
 
         Dim bHasDlt As Boolean
-
-        Dim sysTimeZone As InteropTimeZoneInfo = tzInfo
 
         Dim mePeriodList As List(Of PeriodType)  'Start populating the EWS TimeZone entity
         Dim meTransitionsGroup As ArrayOfTransitionsType
@@ -897,9 +862,6 @@ Public Class AppointmentMigrator
             mePeriodList.Add(New PeriodType() With {.Bias = EWSItemCalendar.FormatBiasFromOffset(sysTimeZone.BaseUtcOffset), .Name = "Standard", .Id = "Std"})     'Add the PeriodList to the TimeZone values
 
             If adjustmentRules.Length > 0 Then
-                ' Then check for transitioning forward to define the 'Daylight phase' definition
-                Dim dstStart, dstEnd As Integer    'Specifies where the month starts at
-
                 For Each sysAdj In adjustmentRules
                     ' Only rules covering the current moment are used. With no such rule the
                     ' zone has a standard period only and an empty transition group.
@@ -909,10 +871,6 @@ Public Class AppointmentMigrator
                         ' The daylight bias is the base offset plus the rule's delta: a base
                         ' of +1h with a delta of 1h gives +2h.
                         mePeriodList.Add(New PeriodType() With {.Bias = EWSItemCalendar.FormatBiasFromOffset(sysTimeZone.BaseUtcOffset + sysAdj.DaylightDelta), .Name = "Daylight", .Id = "Dlt"})
-
-                        'Get the day from which the daylight savings start and where they end
-                        dstStart = sysAdj.DaylightTransitionStart.DayOfWeek
-                        dstEnd = sysAdj.DaylightTransitionEnd.DayOfWeek
 
                         'Recurring day within the 'AbsoluteDateStart of the year 
                         'Within the group specify the child phase which will be be activated (daylight) using a TransitionTargetType of Kind = Period 
@@ -999,13 +957,13 @@ Public Class AppointmentMigrator
             Case System.DayOfWeek.Saturday
                 Return "Saturday"
 
-            Case 7
+            Case DayOfTheWeek.Day
                 Return "Day"
 
-            Case 8
+            Case DayOfTheWeek.Weekday
                 Return "Weekday"
 
-            Case 9
+            Case DayOfTheWeek.WeekendDay
                 Return "WeekendDay"
 
             Case Else
