@@ -185,13 +185,13 @@ Public Class AppointmentMigrator
                     'vCalendar validators ... Outlook parses the vCalendar for MINIMUM requirements so it may get around 
                     'a missing UID
 
-                    Dim cloneItem As Appointment = Appointment.Bind(ServerItem.Service, New ItemId(modifiedItemDetails.ItemId.Id))
+                    Dim modifiedAppointment As Appointment = Appointment.Bind(ServerItem.Service, New ItemId(modifiedItemDetails.ItemId.Id))
                     ' The VEVENT section is added to the calendar before the occurrence is
                     ' checked. It stays in the calendar even when the occurrence has no start.
                     Dim CalItemOverride As VDataSection = cal.AddSection("VEVENT", -1)
                     ' The bound occurrence goes through the same conversion as the master, so
                     ' the field comparisons below compare like with like.
-                    Dim modifiedItemType As CalendarItemType = GetAppointmentProperties(cloneItem)
+                    Dim modifiedItemType As CalendarItemType = GetAppointmentProperties(modifiedAppointment)
                     If modifiedItemType.StartSpecified Then
 
                         Dim ExceptionTZBias As Integer = 0
@@ -287,7 +287,7 @@ Public Class AppointmentMigrator
                         modifiedItemType.Organizer = Nothing
 
                         'The VEVENT should be fully populated ...
-                        EWSItemCalendar.SetVEventProperties(CalItemOverride, modifiedItemType, cloneItem.ICalUid, tzInfo.StartTime.TimeZoneId)
+                        EWSItemCalendar.SetVEventProperties(CalItemOverride, modifiedItemType, modifiedAppointment.ICalUid, tzInfo.StartTime.TimeZoneId)
                     End If
 
                 Next
@@ -298,16 +298,16 @@ Public Class AppointmentMigrator
                 ' These parameters are appended to the property name. A named attachment
                 ' produces ATTACH;ENCODING=BASE64;VALUE=BINARY;X-FILENAME="name" with a
                 ' MIME-encoded name.
-                Dim ContentTransferAttachment As String = ";ENCODING=BASE64;VALUE=BINARY"
-                Dim FileNameAttachment As String = ""
+                Dim EncodingParameters As String = ";ENCODING=BASE64;VALUE=BINARY"
+                Dim AttachmentParameters As String = ""
                 ' The loop variable is typed FileAttachmentType. This cast holds because
                 ' GetAppointmentProperties adds only FileAttachmentType entries.
                 For Each attachmentDetails As FileAttachmentType In CalItemType.Attachments
-                    FileNameAttachment = ContentTransferAttachment
+                    AttachmentParameters = EncodingParameters
                     If Not String.IsNullOrEmpty(attachmentDetails.Name) Then
-                        FileNameAttachment &= ";X-FILENAME=" & ControlChars.Quote & TransferEncoding.EncodeMIMEHeader(attachmentDetails.Name, "UTF-8", False, False) & ControlChars.Quote
+                        AttachmentParameters &= ";X-FILENAME=" & ControlChars.Quote & TransferEncoding.EncodeMIMEHeader(attachmentDetails.Name, "UTF-8", False, False) & ControlChars.Quote
                     End If
-                    cal.Master.AddValue("ATTACH" & FileNameAttachment, Convert.ToBase64String(attachmentDetails.Content))
+                    cal.Master.AddValue("ATTACH" & AttachmentParameters, Convert.ToBase64String(attachmentDetails.Content))
                 Next
             End If
 
@@ -326,7 +326,7 @@ Public Class AppointmentMigrator
     ''' </summary>
     Private Function GetAppointmentProperties(ByVal Appointment As Microsoft.Exchange.WebServices.Data.Appointment) As CalendarItemType
         Dim LastOccurrence As OccurrenceInfoType
-        Dim reqAttendees As List(Of AttendeeType)
+        Dim attendeeList As List(Of AttendeeType)
         Dim currentAttendee As Microsoft.Exchange.WebServices.Data.Attendee
         Dim transferAttendee As AttendeeType
         Dim transferMailbox As EmailAddressType
@@ -426,7 +426,7 @@ Public Class AppointmentMigrator
         End If
 
         If Appointment.OptionalAttendees.Count > 0 Then
-            reqAttendees = New List(Of AttendeeType)
+            attendeeList = New List(Of AttendeeType)
             For Each currentAttendee In Appointment.OptionalAttendees
                 ' Only SMTP attendees are copied. If none qualify, the attendee array stays
                 ' Nothing rather than empty.
@@ -449,15 +449,15 @@ Public Class AppointmentMigrator
                     Else
                         transferAttendee.ResponseTypeSpecified = False
                     End If
-                    reqAttendees.Add(transferAttendee)
+                    attendeeList.Add(transferAttendee)
                 End If
             Next
-            If reqAttendees.Count > 0 Then
-                GetAppointmentProperties.OptionalAttendees = reqAttendees.ToArray
+            If attendeeList.Count > 0 Then
+                GetAppointmentProperties.OptionalAttendees = attendeeList.ToArray
             End If
         End If
         If Appointment.RequiredAttendees.Count > 0 Then
-            reqAttendees = New List(Of AttendeeType)
+            attendeeList = New List(Of AttendeeType)
             For Each currentAttendee In Appointment.RequiredAttendees
                 If currentAttendee.RoutingType = "SMTP" Then
                     transferAttendee = New AttendeeType()
@@ -476,11 +476,11 @@ Public Class AppointmentMigrator
                     Else
                         transferAttendee.ResponseTypeSpecified = False
                     End If
-                    reqAttendees.Add(transferAttendee)
+                    attendeeList.Add(transferAttendee)
                 End If
             Next
-            If reqAttendees.Count > 0 Then
-                GetAppointmentProperties.RequiredAttendees = reqAttendees.ToArray()
+            If attendeeList.Count > 0 Then
+                GetAppointmentProperties.RequiredAttendees = attendeeList.ToArray()
             End If
         End If
 
@@ -979,7 +979,7 @@ Public Class AppointmentMigrator
     ''' bias.
     ''' </summary>
     Shared Function SetRecurrenceEndCriteria(ByVal Appointment As Microsoft.Exchange.WebServices.Data.Appointment, ByRef range As RecurrenceRangeBaseType, ByRef CalItem As CalendarItemType) As Boolean
-        Dim DefaultReminderTime As Integer = 0
+        Dim EndDateBias As Integer = 0
 
         If Appointment.Recurrence.EndDate Is Nothing And Appointment.Recurrence.NumberOfOccurrences Is Nothing Then
             Dim NoEndRecur As New NoEndRecurrenceRangeType()
@@ -1006,17 +1006,16 @@ Public Class AppointmentMigrator
             'EndDate Recurrence
             Dim EndDateRecur As New EndDateRecurrenceRangeType()
 
-            DefaultReminderTime = 0
             Dim TZInfo As New EWSItemBase.CalendarItemTimeZoneInfo(CalItem, True)
 
             'Try getting the timezone bias in this manner if we fail check the StartTimeZone and End timezone
             'So as to get the value to put in for the EndDate
-            If Not TimeZoneBias.GetTimeZoneBiasById(Appointment.Recurrence.EndDate, TZInfo.StartTime.TimeZoneId, DefaultReminderTime) Then
+            If Not TimeZoneBias.GetTimeZoneBiasById(Appointment.Recurrence.EndDate, TZInfo.StartTime.TimeZoneId, EndDateBias) Then
                 If Not CalItem.StartTimeZone Is Nothing Then
-                    If EWSItemBase.CalendarItemTimeZoneInfo.GetTimeZoneBias(CalItem.StartTimeZone, CType(Appointment.Recurrence.EndDate, DateTime), TZInfo.StartTime.TimeZoneId, DefaultReminderTime) Then
+                    If EWSItemBase.CalendarItemTimeZoneInfo.GetTimeZoneBias(CalItem.StartTimeZone, CType(Appointment.Recurrence.EndDate, DateTime), TZInfo.StartTime.TimeZoneId, EndDateBias) Then
 
                         'Convert the exchange start to local UTC (Exchange assumes all times in system timezone to be UTC converted date is stored in db)
-                        EndDateRecur.EndDate = AppoiontmentBiasInfo.ToLocalTime(CType(Appointment.Recurrence.EndDate, DateTime), DefaultReminderTime)
+                        EndDateRecur.EndDate = AppoiontmentBiasInfo.ToLocalTime(CType(Appointment.Recurrence.EndDate, DateTime), EndDateBias)
 
                         Dim origEndDate As DateTime = DateTime.SpecifyKind(EndDateRecur.EndDate, DateTimeKind.Utc)
                         ' The end is pinned to the last second of its day. An end at 05:00 on
@@ -1027,7 +1026,7 @@ Public Class AppointmentMigrator
                 End If
             Else
                 'Convert the exchange start to local UTC (Exchange assumes all times in system timezone to be UTC converted date is stored in db)
-                EndDateRecur.EndDate = AppoiontmentBiasInfo.ToLocalTime(CType(Appointment.Recurrence.EndDate, DateTime), DefaultReminderTime)
+                EndDateRecur.EndDate = AppoiontmentBiasInfo.ToLocalTime(CType(Appointment.Recurrence.EndDate, DateTime), EndDateBias)
                 Dim origEndDate As DateTime = DateTime.SpecifyKind(EndDateRecur.EndDate, DateTimeKind.Utc)
                 EndDateRecur.EndDate = New DateTime(origEndDate.Year, origEndDate.Month, origEndDate.Day, 23, 59, 59)
 
