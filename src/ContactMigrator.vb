@@ -295,7 +295,7 @@ Public Class ContactMigrator
                         ' photo to Integer.MaxValue bytes.
                         Dim bytBody As Byte() = New Byte(CType(oMemoryStream.Length, Integer) - 1) {}
                         oMemoryStream.Seek(0, System.IO.SeekOrigin.Begin)
-                        Dim iBytesRead As Long = oMemoryStream.Read(bytBody, 0, CType(oMemoryStream.Length, Integer))
+                        oMemoryStream.Read(bytBody, 0, CType(oMemoryStream.Length, Integer))
                         oContactProperties.Photo = bytBody
                         Exit For
                     End If

@@ -59,26 +59,22 @@ Public Class EmailMessageMigrator
 
     Public Function AppendHeaderToMIME(ByVal MimeContent As String, ByVal sHeader As String, ByVal sValue As String) As String
         Dim sLines() As String
-        Dim sMimeReturn As String
 
         Dim sbMime As New StringBuilder("")
 
         Dim i As Integer
         Dim bInserted As Boolean
         bInserted = False
-        Dim lTest As Long
         sLines = Split(MimeContent, vbCrLf)
         For i = 0 To UBound(sLines)
-            lTest = Len(sLines(i))
-            If lTest = 0 And bInserted = False Then
+            If Len(sLines(i)) = 0 And bInserted = False Then
                 sbMime.AppendLine(sHeader & ": " & sValue)
                 bInserted = True
             End If
             sbMime.AppendLine(sLines(i))
         Next
 
-        sMimeReturn = sbMime.ToString
-        Return sMimeReturn
+        Return sbMime.ToString
     End Function
 
     Public Overrides ReadOnly Property LoadPropertySet As Microsoft.Exchange.WebServices.Data.PropertySet

@@ -93,9 +93,7 @@ Public Class ExchangeWSMigrationStrategy
                 System.Net.ServicePointManager.ServerCertificateValidationCallback = Nothing
             End If
 
-            Dim requestedProtocols As System.Security.Authentication.SslProtocols = SslProtocols.Default
-
-            requestedProtocols = System.Security.Authentication.SslProtocols.Tls11 Or System.Security.Authentication.SslProtocols.Tls12 Or System.Security.Authentication.SslProtocols.Default
+            Dim requestedProtocols As System.Security.Authentication.SslProtocols = System.Security.Authentication.SslProtocols.Tls11 Or System.Security.Authentication.SslProtocols.Tls12 Or System.Security.Authentication.SslProtocols.Default
 
             System.Net.ServicePointManager.SecurityProtocol = requestedProtocols
 

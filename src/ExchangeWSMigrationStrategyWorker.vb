@@ -54,8 +54,7 @@ Public Class ExchangeWSMigrationStrategyWorker
 						Net.ServicePointManager.ServerCertificateValidationCallback = Nothing
 					End If
 
-					Dim SecurityProtocols = Security.Authentication.SslProtocols.Default
-					SecurityProtocols = Security.Authentication.SslProtocols.Tls11 Or Security.Authentication.SslProtocols.Tls12 Or Security.Authentication.SslProtocols.Default
+					Dim SecurityProtocols = Security.Authentication.SslProtocols.Tls11 Or Security.Authentication.SslProtocols.Tls12 Or Security.Authentication.SslProtocols.Default
 					Net.ServicePointManager.SecurityProtocol = SecurityProtocols
 
 					If String.IsNullOrEmpty(StrategyConfiguration.ServiceUsername) Then
@@ -517,11 +516,9 @@ Public Class ExchangeWSMigrationStrategyWorker
 
 	Private Sub CreateFolder(ByVal RelativePath As String, ByVal FolderClass As String)
 		' Create the folder
-		Dim sTmp As String = RelativePath.Replace("/", "\")
 		Dim folderInfo As IO.DirectoryInfo = ItemMigrator.GetFolderDirectoryInfo(MailboxOperation.Postoffice, MailboxOperation.Mailbox, RelativePath)
 
-		Dim sParentFolderPath As String = ""
-		sParentFolderPath = Protocols.ItemPathDetailsType.GetParentFolderPathSegment(RelativePath)
+		Dim sParentFolderPath As String = Protocols.ItemPathDetailsType.GetParentFolderPathSegment(RelativePath)
 		CylaTia.Folders.MailFolder.CreateFolder(MailboxOperation.Postoffice, MailboxOperation.Mailbox, "", sParentFolderPath, folderInfo.Name, FolderClass)
 		ItemMigrator.MarkFolderIndexDirty(folderInfo.Parent)
 
@@ -580,7 +577,7 @@ Public Class ExchangeWSMigrationStrategyWorker
 	Public Shared Function ValidateCertificate(ByVal Sender As Object, _
 											   ByVal Certificate As Security.Cryptography.X509Certificates.X509Certificate, _
 											   ByVal Chain As Security.Cryptography.X509Certificates.X509Chain, _
-											   ByVal SslPolicyErrors As Net.Security.SslPolicyErrors)
+											   ByVal SslPolicyErrors As Net.Security.SslPolicyErrors) As Boolean
 
 		If CylaTiaRegistry.GetBooleanValue("Migration\ExchangeWS", "Bypass Certificate Validation", False) Then
 			Return True

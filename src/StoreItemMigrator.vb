@@ -42,8 +42,6 @@ Public MustInherit Class StoreItemMigrator
 
     Private Function GetStoreItem(ByVal PostofficeName As String, ByVal MailboxName As String, ByVal FolderRelativePath As String, Optional ByVal CylaTiaId As String = "") As CylaTia.StoreItem
         Dim oStoreObject As New CylaTia.StoreItem()
-
-        oStoreObject = New CylaTia.StoreItem
         oStoreObject.Postoffice = PostofficeName
         oStoreObject.Mailbox = MailboxName
         oStoreObject.MessageClass = ItemClass
