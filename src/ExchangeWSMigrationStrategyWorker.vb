@@ -21,8 +21,8 @@ Public Class ExchangeWSMigrationStrategyWorker
 	Protected Overrides Sub MigrateMailbox(ByVal MailboxOperation As MailboxMigrationOperation)
 		Dim sActivityFile As String = ""
 		Try
-			Dim iEmailSyncEnable As Integer
-			Dim iContactsSyncEnable As Integer
+			Dim iAlwaysMigrateEmails As Integer
+			Dim iAlwaysMigrateContacts As Integer
 
 
 			Dim oEWSSettings As New ExchangeWSSettings()
@@ -33,8 +33,8 @@ Public Class ExchangeWSMigrationStrategyWorker
 			oEWSSettings.MigrateEmails = CylaTia.CylaTiaRegistry.GetValue("Services\Migration", "EWS Migrate MAI", 1)
 			oEWSSettings.AlwaysMigrateCalendar = CylaTia.CylaTiaRegistry.GetValue("Services\Migration", "EWS Force CAL", 0)
 
-			iContactsSyncEnable = CylaTia.CylaTiaRegistry.GetValue("Services\Migration", "EWS Force VCF", 0)
-			iEmailSyncEnable = CylaTia.CylaTiaRegistry.GetValue("Services\Migration", "EWS Force MAI", 0)
+			iAlwaysMigrateContacts = CylaTia.CylaTiaRegistry.GetValue("Services\Migration", "EWS Force VCF", 0)
+			iAlwaysMigrateEmails = CylaTia.CylaTiaRegistry.GetValue("Services\Migration", "EWS Force MAI", 0)
 
 			sActivityFile = MigrationStrategyWorker.GetMigrationFlagFileName(MailboxOperation.Postoffice, MailboxOperation.Mailbox)
 

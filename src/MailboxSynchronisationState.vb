@@ -155,32 +155,32 @@ Public Class MailboxSynchronisationState
         End If
 
         ' the 'unencoded' mailbox name
-        Dim EncodedName As String = Folder.DisplayName.Replace("/", "_").Replace("\", "_")
+        Dim FolderName As String = Folder.DisplayName.Replace("/", "_").Replace("\", "_")
         ' Windows drops trailing dots from names, so "Notes." would share a directory with
         ' "Notes". Appending "_" keeps them apart.
-        If EncodedName.EndsWith(".") Then
-            EncodedName += "_"
+        If FolderName.EndsWith(".") Then
+            FolderName += "_"
         End If
 
         Try
             ' The result is discarded. The call only tests whether the encoded path is
             ' accepted, because an invalid character makes it throw.
-            ItemMigrator.GetFolderDirectoryInfo(Postoffice, Mailbox, ParentFolderPath + "/" + CylaTia.Mailbox.RFC3501_EncodeMailbox(EncodedName, True))
+            ItemMigrator.GetFolderDirectoryInfo(Postoffice, Mailbox, ParentFolderPath + "/" + CylaTia.Mailbox.RFC3501_EncodeMailbox(FolderName, True))
         Catch ex As Exception
             ' Any other charactors that may upset io
             Dim invalidChars As String = "<>:""/\|?*"
             ' Replace all characters the file system does not allow
-            EncodedName = Regex.Replace(EncodedName, "[" + Regex.Escape(invalidChars) + "]", "_")
+            FolderName = Regex.Replace(FolderName, "[" + Regex.Escape(invalidChars) + "]", "_")
 
             Try
-                ItemMigrator.GetFolderDirectoryInfo(Postoffice, Mailbox, ParentFolderPath + "/" + CylaTia.Mailbox.RFC3501_EncodeMailbox(EncodedName, True))
+                ItemMigrator.GetFolderDirectoryInfo(Postoffice, Mailbox, ParentFolderPath + "/" + CylaTia.Mailbox.RFC3501_EncodeMailbox(FolderName, True))
             Catch ex2 As Exception
                 ' some thing still is wrong with the name so just default name
-                EncodedName = "[Illegal Folder Name]"
+                FolderName = "[Illegal Folder Name]"
             End Try
         End Try
 
-        Dim IncrementalBaseName = EncodedName
+        Dim IncrementalBaseName = FolderName
 
         ' Candidates are compared in encoded form, since the keys are encoded paths. Numbering
         ' starts at 2: a second "Inbox" under the same parent becomes "Inbox - 2", and a third
@@ -188,15 +188,15 @@ Public Class MailboxSynchronisationState
         Dim Increment As Integer = 2
         Dim bDone As Boolean = False
         While bDone = False
-            If Not FoldersByCylaTiaId.ContainsKey(ParentFolderPath + "/" + CylaTia.Mailbox.RFC3501_EncodeMailbox(EncodedName, True)) Then
+            If Not FoldersByCylaTiaId.ContainsKey(ParentFolderPath + "/" + CylaTia.Mailbox.RFC3501_EncodeMailbox(FolderName, True)) Then
                 bDone = True
             Else
-                EncodedName = String.Format("{0} - {1}", IncrementalBaseName, Increment)
+                FolderName = String.Format("{0} - {1}", IncrementalBaseName, Increment)
                 Increment += 1
             End If
         End While
 
-        Return ParentFolderPath + "/" + CylaTia.Mailbox.RFC3501_EncodeMailbox(EncodedName, True)
+        Return ParentFolderPath + "/" + CylaTia.Mailbox.RFC3501_EncodeMailbox(FolderName, True)
     End Function
 
     ' we save the file with mailbox item property prefixed and postfixed
