@@ -794,11 +794,11 @@ Public Class AppointmentMigrator
             .TransitionsGroups = meTransitionsGroupList.ToArray()
 
             Dim meTransitions As New ArrayOfTransitionsType
-            Dim mrgTransitionList As New List(Of TransitionType)   'Start populating the EWS TimeZone entity
-            Dim mrgTransition As New TransitionType()
-            mrgTransition.To = New TransitionTargetType() With {.Kind = TransitionTargetKindType.Group, .Value = "0"}
-            mrgTransitionList.Add(mrgTransition)
-            meTransitions.Items = mrgTransitionList.ToArray()
+            Dim meTransitionList2 As New List(Of TransitionType)   'Start populating the EWS TimeZone entity
+            Dim meTransition As New TransitionType()
+            meTransition.To = New TransitionTargetType() With {.Kind = TransitionTargetKindType.Group, .Value = "0"}
+            meTransitionList2.Add(meTransition)
+            meTransitions.Items = meTransitionList2.ToArray()
             .Transitions = meTransitions
         End With
         Return PopulateTimezoneFromID
